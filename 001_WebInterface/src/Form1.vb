@@ -19,7 +19,7 @@ Partial Public Class Form1
     Private StartCommand As Boolean = False
     Private RoomListID As Integer = 0
     Private fs1 As IO.StreamReader
-    Private infoSCC As New IO.FileInfo("NandFlash\SmartHouse\ToolConfig.scc")
+    Private infoSCC As New IO.FileInfo("NandFlash/SmartHouse/ToolConfig.scc")
     Private SCCCreationTime As DateTime
     Private ProjectTimeStamp As String = ""
     Private DatabaseReady As Boolean = False
@@ -119,11 +119,11 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         ' when no file is present.
         Command.Clear()
         Try
-            If File.Exists("Temp\command.xml") Then
+            If File.Exists("Temp/command.xml") Then
                 ' A short pause before parsing. If the file is still incomplete, ReadXml throws
                 ' and the command file stays in place to be retried on the next call.
                 Thread.Sleep(500)
-                Command.ReadXml("Temp\command.xml")
+                Command.ReadXml("Temp/command.xml")
             End If
         Catch ex As Exception
             Exit Sub
@@ -149,7 +149,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                             ' after the command, so the published file shows the result rather
                             ' than the request.
                             Update_LightDataTable()
-                            Light.WriteXml("NandFlash\WebServer\data\light.xml")
+                            Light.WriteXml("NandFlash/WebServer/data/light.xml")
                         Case Is = "luxsensorlimit.asp"
                             Update_LightSensorLimit_on_SmartHouse(Command_obj, Command_value)
                         Case Is = "temperature.asp"
@@ -165,11 +165,11 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                         Case Is = "sequence.asp"
                             Update_SequenceStatus_on_SmartHouse(Command_obj)
                             Update_SequenceDataTable()
-                            Sequence.WriteXml("NandFlash\WebServer\data\sequence.xml")
+                            Sequence.WriteXml("NandFlash/WebServer/data/sequence.xml")
                         Case Is = "rollerblinds.asp"
                             Update_Rollerblinds_on_SmartHouse(Command_obj)
                             Update_RollerBlindDataTable()
-                            Rollerblind.WriteXml("NandFlash\WebServer\data\rollerblind.xml")
+                            Rollerblind.WriteXml("NandFlash/WebServer/data/rollerblind.xml")
                         Case Is = "windspeed.asp"
                             Update_WindSpeedSensorLimit_on_SmartHouse(Command_obj, Command_value)
                         Case Is = "time.asp"
@@ -199,7 +199,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     ''' </summary>
     Private Function EraseCommand() As Boolean
         Try
-            File.Delete("Temp\command.xml")
+            File.Delete("Temp/command.xml")
             Return True
         Catch ex As Exception
             Return False
@@ -309,7 +309,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                         ' below, and those in CheckForNewCommand, would otherwise dispatch another
                         ' Tick into this handler. Every exit path from here on re-enables it.
                         Engine_API_Call.Enabled = False
-                        Dim lockfile As New IO.FileInfo("Temp\lock.xml")
+                        Dim lockfile As New IO.FileInfo("Temp/lock.xml")
                         ' lock.xml is the web server's refresh request. Its first line names which
                         ' data sets to rebuild, matched by substring below.
                         If lockfile.Exists And Me.StartCommand Then 'Se specificato all'interno del file lock c'è una modifica del file di configurazione aggiornare le tabelle
@@ -328,7 +328,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                             ' served on a later tick.
                             While (Letto = False And i < 10)
                                 Try
-                                    fs = New StreamReader("Temp\lock.xml")
+                                    fs = New StreamReader("Temp/lock.xml")
                                     Letto = True
                                 Catch ex As Exception
                                     Letto = False
@@ -477,7 +477,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             ' The reader is opened outside the local Try. If the file is missing or locked, the
             ' exception reaches the Catch in Engine_API_Call_Tick, which swallows it and
             ' re-enables the timer.
-            Dim fs As New StreamReader("NandFlash\SmartHouse\ToolConfig.scc")
+            Dim fs As New StreamReader("NandFlash/SmartHouse/ToolConfig.scc")
             tmpRowInfo = FindStringInFile(fs, "TimeStamp=")
             fs.Close()
             fs = Nothing
@@ -506,7 +506,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                     End While
 
                     'Cancello i file precedentemente caricati
-                    Const FileFolder As String = "NandFlash\WebServer\data\"
+                    Const FileFolder As String = "NandFlash/WebServer/data/"
                     Dim dirData As New System.IO.DirectoryInfo(FileFolder)
                     Dim FileArray As IO.FileInfo() = dirData.GetFiles()
 
@@ -631,7 +631,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             End If
             ' This writes the table as it stands. Values just sent appear only after the next
             ' carheating refresh.
-            CarHeating.WriteXml("NandFlash\WebServer\data\carheating.xml")
+            CarHeating.WriteXml("NandFlash/WebServer/data/carheating.xml")
 
         End If
 
@@ -657,7 +657,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 Thread.Sleep(130)
                 MyControllerInterface.SetFunctionInput(FunctionID, 0, False)
                 datarow("status") = NewValue
-                Light.WriteXml("NandFlash\WebServer\data\light.xml")
+                Light.WriteXml("NandFlash/WebServer/data/light.xml")
             End If
         End If
         Dim i As Integer
@@ -686,7 +686,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 datarow = datarows2(i)
                 datarow("status") = NewValue
             Next
-            Light.WriteXml("NandFlash\WebServer\data\light.xml")
+            Light.WriteXml("NandFlash/WebServer/data/light.xml")
         End If
 
         ' For dimmers only the table and file change; no controller input is sent.
@@ -696,7 +696,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 datarow = datarows2(i)
                 datarow("status") = NewValue
             Next
-            Light.WriteXml("NandFlash\WebServer\data\light.xml")
+            Light.WriteXml("NandFlash/WebServer/data/light.xml")
         End If
     End Sub
     Private Sub Update_SequenceStatus_on_SmartHouse(ByVal FunctionID As String)
@@ -727,7 +727,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 Thread.Sleep(150)
                 MyControllerInterface.SetFunctionInput(FunctionID, vaueOnOf, False)
                 datarow("status") = "OFF"
-                Sequence.WriteXml("NandFlash\WebServer\data\sequence.xml")
+                Sequence.WriteXml("NandFlash/WebServer/data/sequence.xml")
             End If
         End If
 
@@ -779,7 +779,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 MyControllerInterface.SetFunctionInput(FunctionID, 1, True)
             End If
             datarow("status") = "ON"
-            Rollerblind.WriteXml("NandFlash\WebServer\data\rollerblind.xml")
+            Rollerblind.WriteXml("NandFlash/WebServer/data/rollerblind.xml")
 
         End If
 
@@ -819,7 +819,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 Thread.Sleep(150)
                 MyControllerInterface.SetFunctionInput(FunctionID, dvalue, False)
                 datarow("status") = NewValue
-                Allarm.WriteXml("NandFlash\WebServer\data\allarm.xml")
+                Allarm.WriteXml("NandFlash/WebServer/data/allarm.xml")
             End If
         End If
     End Sub
@@ -838,7 +838,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             Thread.Sleep(150)
             MyControllerInterface.SetFunctionInput(FunctionID, 0, False)
             datarow("status") = NewValue
-            Allarm.WriteXml("NandFlash\WebServer\data\allarm.xml")
+            Allarm.WriteXml("NandFlash/WebServer/data/allarm.xml")
         End If
     End Sub
     Private Sub Update_LightSensorLimit_on_SmartHouse(ByVal FunctionID As String, ByVal NewValue As String)
@@ -1794,7 +1794,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         drNew("month") = DateTime.UtcNow.Month.ToString("00")
         drNew("year") = DateTime.UtcNow.Year.ToString("0000")
         SystemTime.Tables(0).Rows.Add(drNew)
-        SystemTime.WriteXml("NandFlash\WebServer\data\time.xml")
+        SystemTime.WriteXml("NandFlash/WebServer/data/time.xml")
     End Sub
 #End Region
 
@@ -1843,15 +1843,15 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Try
             ' Blocks the UI thread, polling every 5 seconds with no time limit, until the
             ' configuration file exists.
-            While Not File.Exists("NandFlash\SmartHouse\ToolConfig.scc")
+            While Not File.Exists("NandFlash/SmartHouse/ToolConfig.scc")
                 Thread.Sleep(5000)
             End While
             ' Parsing works on a copy under WebServer, which the detail lookups reopen for each
             ' function and which is deleted at the end. The copy overwrites one left by an earlier
             ' run.
-            File.Copy("NandFlash\SmartHouse\ToolConfig.scc", "NandFlash\WebServer\ToolConfig.scc", True)
+            File.Copy("NandFlash/SmartHouse/ToolConfig.scc", "NandFlash/WebServer/ToolConfig.scc", True)
             Thread.Sleep(1000)
-            fs1 = New IO.StreamReader("NandFlash\WebServer\ToolConfig.scc")
+            fs1 = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
         Catch ex As Exception
             ' If the copy cannot be made or opened, the application exits.
             Application.Exit()
@@ -1870,19 +1870,19 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
         ' The templates supply only table schemas. Their rows are discarded by the Clear calls
         ' below, so every table starts with the template's columns and no rows.
-        CarHeating.ReadXml("NandFlash\WebServer\templates\carheating_template.xml")
-        Temperature.ReadXml("NandFlash\WebServer\templates\temperature_template.xml")
-        Humidity.ReadXml("NandFlash\WebServer\templates\humidity_template.xml")
-        Light.ReadXml("NandFlash\WebServer\templates\light_template.xml")
-        TemperatureReg.ReadXml("NandFlash\WebServer\templates\temperatureReg_template.xml")
-        LightPir.ReadXml("NandFlash\WebServer\templates\lightpir_template.xml")
-        Sequence.ReadXml("NandFlash\WebServer\templates\sequence_template.xml")
-        Rollerblind.ReadXml("NandFlash\WebServer\templates\rollerblind_template.xml")
-        RoomList.ReadXml("NandFlash\WebServer\templates\roomlist_template.xml")
-        Allarm.ReadXml("NandFlash\WebServer\templates\allarm_template.xml")
-        Windspeed.ReadXml("NandFlash\WebServer\templates\windspeed_template.xml")
-        Timers.ReadXml("NandFlash\WebServer\templates\timers_template.xml")
-        SystemTime.ReadXml("NandFlash\WebServer\templates\time_template.xml")
+        CarHeating.ReadXml("NandFlash/WebServer/templates/carheating_template.xml")
+        Temperature.ReadXml("NandFlash/WebServer/templates/temperature_template.xml")
+        Humidity.ReadXml("NandFlash/WebServer/templates/humidity_template.xml")
+        Light.ReadXml("NandFlash/WebServer/templates/light_template.xml")
+        TemperatureReg.ReadXml("NandFlash/WebServer/templates/temperatureReg_template.xml")
+        LightPir.ReadXml("NandFlash/WebServer/templates/lightpir_template.xml")
+        Sequence.ReadXml("NandFlash/WebServer/templates/sequence_template.xml")
+        Rollerblind.ReadXml("NandFlash/WebServer/templates/rollerblind_template.xml")
+        RoomList.ReadXml("NandFlash/WebServer/templates/roomlist_template.xml")
+        Allarm.ReadXml("NandFlash/WebServer/templates/allarm_template.xml")
+        Windspeed.ReadXml("NandFlash/WebServer/templates/windspeed_template.xml")
+        Timers.ReadXml("NandFlash/WebServer/templates/timers_template.xml")
+        SystemTime.ReadXml("NandFlash/WebServer/templates/time_template.xml")
 
         CarHeating.Tables("carHeating").Clear()
         Temperature.Tables("temperature").Clear()
@@ -1945,7 +1945,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Thread.Sleep(200)
         ' A new reader restarts from the top, so Language= and WebStyle= may sit anywhere relative
         ' to the keys above, but WebStyle= must come after Language=.
-        fs1 = New IO.StreamReader("NandFlash\WebServer\ToolConfig.scc")
+        fs1 = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
         NewRowData = FindStringInFile(fs1, "Language=")
 
         ' A missing Language= line selects English. A missing WebStyle= line passes "0", which
@@ -1972,7 +1972,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         fs1.Close()
 
         Thread.Sleep(200)
-        fs1 = New IO.StreamReader("NandFlash\WebServer\ToolConfig.scc")
+        fs1 = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
         While True
             NewRowData = FindStringInFile(fs1, "FUid")
             ' The loop ends when no further line contains FUid; RowNumber alone cannot mark the
@@ -1987,57 +1987,57 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         ' Files are written only for tables that received rows. Rollerblind is not among them
         ' because it is written after each row in ElaboraStringaFunzione.
         If CarHeating.Tables("CarHeating").Rows.Count > 0 Then
-            CarHeating.WriteXml("NandFlash\WebServer\data\carheating.xml")
+            CarHeating.WriteXml("NandFlash/WebServer/data/carheating.xml")
         End If
         If Temperature.Tables("temperature").Rows.Count > 0 Then
-            Temperature.WriteXml("NandFlash\WebServer\data\temperature.xml")
+            Temperature.WriteXml("NandFlash/WebServer/data/temperature.xml")
         End If
         If TemperatureReg.Tables("temperaturereg").Rows.Count > 0 Then
-            TemperatureReg.WriteXml("NandFlash\WebServer\data\temperaturereg.xml")
+            TemperatureReg.WriteXml("NandFlash/WebServer/data/temperaturereg.xml")
         End If
         If Humidity.Tables("Humidity").Rows.Count > 0 Then
-            Humidity.WriteXml("NandFlash\WebServer\data\Humidity.xml")
+            Humidity.WriteXml("NandFlash/WebServer/data/humidity.xml")
         End If
         If Light.Tables("light").Rows.Count > 0 Then
-            Light.WriteXml("NandFlash\WebServer\data\light.xml")
+            Light.WriteXml("NandFlash/WebServer/data/light.xml")
         End If
         If Sequence.Tables("sequence").Rows.Count > 0 Then
-            Sequence.WriteXml("NandFlash\WebServer\data\sequence.xml")
+            Sequence.WriteXml("NandFlash/WebServer/data/sequence.xml")
         End If
         If LightPir.Tables("LightPir").Rows.Count > 0 Then
-            LightPir.WriteXml("NandFlash\WebServer\data\LightPir.xml")
+            LightPir.WriteXml("NandFlash/WebServer/data/LightPir.xml")
         End If
         If Allarm.Tables("Allarm").Rows.Count > 0 Then
-            Allarm.WriteXml("NandFlash\WebServer\data\Allarm.xml")
+            Allarm.WriteXml("NandFlash/WebServer/data/allarm.xml")
         End If
         If Windspeed.Tables("Windspeed").Rows.Count > 0 Then
-            Windspeed.WriteXml("NandFlash\WebServer\data\Windspeed.xml")
+            Windspeed.WriteXml("NandFlash/WebServer/data/Windspeed.xml")
         End If
         If Timers.Tables("timers").Rows.Count > 0 Then
-            Timers.WriteXml("NandFlash\WebServer\data\timers.xml")
+            Timers.WriteXml("NandFlash/WebServer/data/timers.xml")
         End If
 
         ' Sorting rewrites each file in Name order. Allarm is not passed here, so allarm.xml keeps
         ' configuration order.
-        OrdinaTabella(CarHeating, "carheating", "NandFlash\WebServer\data\carheating.xml")
-        OrdinaTabella(TemperatureReg, "temperaturereg", "NandFlash\WebServer\data\temperaturereg.xml")
-        OrdinaTabella(Temperature, "temperature", "NandFlash\WebServer\data\temperature.xml")
-        OrdinaTabella(Humidity, "humidity", "NandFlash\WebServer\data\humidity.xml")
-        OrdinaTabella(Light, "light", "NandFlash\WebServer\data\Light.xml")
-        OrdinaTabella(LightPir, "lightpir", "NandFlash\WebServer\data\lightPir.xml")
-        OrdinaTabella(Sequence, "sequence", "NandFlash\WebServer\data\Sequence.xml")
-        OrdinaTabella(Rollerblind, "rollerblind", "NandFlash\WebServer\data\Rollerblind.xml")
-        OrdinaTabella(Windspeed, "Windspeed", "NandFlash\WebServer\data\Windspeed.xml")
-        OrdinaTabella(Timers, "timers", "NandFlash\WebServer\data\timers.xml")
+        OrdinaTabella(CarHeating, "carheating", "NandFlash/WebServer/data/carheating.xml")
+        OrdinaTabella(TemperatureReg, "temperaturereg", "NandFlash/WebServer/data/temperaturereg.xml")
+        OrdinaTabella(Temperature, "temperature", "NandFlash/WebServer/data/temperature.xml")
+        OrdinaTabella(Humidity, "humidity", "NandFlash/WebServer/data/humidity.xml")
+        OrdinaTabella(Light, "light", "NandFlash/WebServer/data/light.xml")
+        OrdinaTabella(LightPir, "lightpir", "NandFlash/WebServer/data/LightPir.xml")
+        OrdinaTabella(Sequence, "sequence", "NandFlash/WebServer/data/sequence.xml")
+        OrdinaTabella(Rollerblind, "rollerblind", "NandFlash/WebServer/data/rollerblind.xml")
+        OrdinaTabella(Windspeed, "Windspeed", "NandFlash/WebServer/data/Windspeed.xml")
+        OrdinaTabella(Timers, "timers", "NandFlash/WebServer/data/timers.xml")
 
         ' The room list is sorted the same way. Its fxid values stay as assigned by
         ' AddRoomToRoomList, so permid in the function rows still points at the right room.
-        OrdinaTabella(RoomList, "RoomNames", "NandFlash\WebServer\data\roomList.xml")
+        OrdinaTabella(RoomList, "RoomNames", "NandFlash/WebServer/data/roomList.xml")
         Try
 
             fs1.Close()
             Thread.Sleep(200)
-            File.Delete("NandFlash\WebServer\ToolConfig.scc")
+            File.Delete("NandFlash/WebServer/ToolConfig.scc")
         Catch ex As Exception
 
         End Try
@@ -2047,20 +2047,20 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     End Sub
     Private Sub SetWebStyle(ByVal StyleID As String)
 
-        Dim finalname As String = "NandFlash\WebServer\script\globalstyle.css"
-        Dim oldfinalname As String = "NandFlash\WebServer\script\globalstyle_old.css"
+        Dim finalname As String = "NandFlash/WebServer/script/globalstyle.css"
+        Dim oldfinalname As String = "NandFlash/WebServer/script/globalstyle_old.css"
 
 
-        Dim startname0 As String = "NandFlash\WebServer\script\skins\style0.css"
-        Dim startname1 As String = "NandFlash\WebServer\script\skins\style1.css"
-        Dim startname2 As String = "NandFlash\WebServer\script\skins\style2.css"
-        Dim startname3 As String = "NandFlash\WebServer\script\skins\style3.css"
-        Dim startname4 As String = "NandFlash\WebServer\script\skins\style4.css"
-        Dim startname5 As String = "NandFlash\WebServer\script\skins\style5.css"
-        Dim startname6 As String = "NandFlash\WebServer\script\skins\style6.css"
-        Dim startname7 As String = "NandFlash\WebServer\script\skins\style7.css"
-        Dim startname8 As String = "NandFlash\WebServer\script\skins\style8.css"
-        Dim startname9 As String = "NandFlash\WebServer\script\skins\style9.css"
+        Dim startname0 As String = "NandFlash/WebServer/script/skins/style0.css"
+        Dim startname1 As String = "NandFlash/WebServer/script/skins/style1.css"
+        Dim startname2 As String = "NandFlash/WebServer/script/skins/style2.css"
+        Dim startname3 As String = "NandFlash/WebServer/script/skins/style3.css"
+        Dim startname4 As String = "NandFlash/WebServer/script/skins/style4.css"
+        Dim startname5 As String = "NandFlash/WebServer/script/skins/style5.css"
+        Dim startname6 As String = "NandFlash/WebServer/script/skins/style6.css"
+        Dim startname7 As String = "NandFlash/WebServer/script/skins/style7.css"
+        Dim startname8 As String = "NandFlash/WebServer/script/skins/style8.css"
+        Dim startname9 As String = "NandFlash/WebServer/script/skins/style9.css"
 
 
         If (File.Exists(finalname)) Then
@@ -2110,9 +2110,9 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
     End Sub
     Private Sub SetLanguageFile(ByVal languageID As String)
-        Dim filename As String = "NandFlash\WebServer\config\lang.xml"
+        Dim filename As String = "NandFlash/WebServer/config/lang.xml"
         Dim filename_ell As String
-        Dim startname_eng As String = "NandFlash\WebServer\config\lang_eng.xml"
+        Dim startname_eng As String = "NandFlash/WebServer/config/lang_eng.xml"
         Dim startname_dan As String
         Dim startname_spa As String
         Dim startname_sv As String
@@ -2125,16 +2125,16 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim startname_nl As String
         Dim startname_es As String
 
-        startname_dan = "NandFlash\WebServer\config\lang_dan.xml"
+        startname_dan = "NandFlash/WebServer/config/lang_dan.xml"
 
-        startname_sv = "NandFlash\WebServer\config\lang_sv.xml"
-        startname_no = "NandFlash\WebServer\config\lang_no.xml"
-        startname_ell = "NandFlash\WebServer\config\lang_ell.xml"
-        startname_fi = "NandFlash\WebServer\config\lang_fi.xml"
-        startname_fra = "NandFlash\WebServer\config\lang_fra.xml"
-        startname_it = "NandFlash\WebServer\config\lang_it.xml"
-        startname_nl = "NandFlash\WebServer\config\lang_nl.xml"
-        startname_es = "NandFlash\WebServer\config\lang_es.xml"
+        startname_sv = "NandFlash/WebServer/config/lang_sv.xml"
+        startname_no = "NandFlash/WebServer/config/lang_no.xml"
+        startname_ell = "NandFlash/WebServer/config/lang_ell.xml"
+        startname_fi = "NandFlash/WebServer/config/lang_fi.xml"
+        startname_fra = "NandFlash/WebServer/config/lang_fra.xml"
+        startname_it = "NandFlash/WebServer/config/lang_it.xml"
+        startname_nl = "NandFlash/WebServer/config/lang_nl.xml"
+        startname_es = "NandFlash/WebServer/config/lang_es.xml"
 
 
         If (File.Exists(filename)) Then
@@ -2174,10 +2174,10 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     ''' </summary>
     Private Sub CreateSuperUserInfo(ByVal username As String, ByVal userpassword As String)
         'Creo il file che contiene le password
-        If (File.Exists("NandFlash\WebServer\config\mainuser.xml")) Then
-            File.Delete("NandFlash\WebServer\config\mainuser.xml")
+        If (File.Exists("NandFlash/WebServer/config/mainuser.xml")) Then
+            File.Delete("NandFlash/WebServer/config/mainuser.xml")
         End If
-        Dim fs1 As New StreamWriter("NandFlash\WebServer\config\mainuser.xml")
+        Dim fs1 As New StreamWriter("NandFlash/WebServer/config/mainuser.xml")
         fs1.WriteLine("<?xml version=" + Chr(34) + "1.0" + Chr(34) + " standalone=" + Chr(34) + "yes" + Chr(34) + "?>")
         fs1.WriteLine("<list>")
         fs1.WriteLine("<user>")
@@ -2315,8 +2315,8 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 CurrentRowdata("SetPointCool") = FunctionDetails.CoolSetPoint / 10
                 CurrentRowdata("value") = "..."
                 CurrentRowdata("status") = "OFF"
-                CurrentRowdata("SetPointHeatMinRange") = FunctionDetails.CoolRangeMin
-                CurrentRowdata("SetPointHeatMaxRange") = FunctionDetails.CoolRangeMax
+                CurrentRowdata("SetPointHeatMinRange") = FunctionDetails.HeatRangeMin
+                CurrentRowdata("SetPointHeatMaxRange") = FunctionDetails.HeatRangeMax
                 CurrentRowdata("SetPointCoolMinRange") = FunctionDetails.CoolRangeMin
                 CurrentRowdata("SetPointCoolMaxRange") = FunctionDetails.CoolRangeMax
                 CurrentRowdata("sensorType") = FunctionDetails.SensorType
@@ -2406,7 +2406,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 Me.Rollerblind.Tables("rollerblind").Rows.Add(CurrentRowdata)
                 ' Rollerblind is written after each row added; the bulk write after parsing does
                 ' not cover it.
-                Me.Rollerblind.WriteXml("NandFlash\WebServer\data\rollerblind.xml")
+                Me.Rollerblind.WriteXml("NandFlash/WebServer/data/rollerblind.xml")
             Case "Fx_Sequence"
                 CurrentRowdata = Me.Sequence.Tables("sequence").NewRow()
                 CurrentRowdata("Name") = FunctionName
@@ -2589,7 +2589,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim ReturnResult As Boolean = True
         ' Here the reader is opened outside the Try, so a missing copy throws to the caller
         ' instead of returning False.
-        fs = New IO.StreamReader("NandFlash\WebServer\ToolConfig.scc")
+        fs = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
         Try
             ' Finds this function's FxId line, then the first RangeMax, RangeMin, Scale and
             ' Limit-1 lines after it, in that order. Limit-1 is "off,on". Any missing or malformed
@@ -2624,7 +2624,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim ReturnResult As Boolean = True
 
         Try
-            fs = New IO.StreamReader("NandFlash\WebServer\ToolConfig.scc")
+            fs = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
             ' WebType, Heat_TR, Heat_SP, Cool_TR and Cool_SP must follow the FxId line in this
             ' order. Heat_TR is read as min,max, but Cool_TR is read as max,min.
             tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
@@ -2662,7 +2662,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim ReturnResult As Boolean = True
 
         Try
-            fs = New IO.StreamReader("NandFlash\WebServer\ToolConfig.scc")
+            fs = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
 
             tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
             tmpRowInfo = FindStringInFile(fs, "RangeMax")
@@ -2699,7 +2699,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim fs As IO.StreamReader
         Dim ReturnResult As Boolean = True
         Try
-            fs = New IO.StreamReader("NandFlash\WebServer\ToolConfig.scc")
+            fs = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
             tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
             tmpRowInfo = FindStringInFile(fs, "RangeMax")
             parametersrow = tmpRowInfo.RowString.Split("=")
@@ -2729,7 +2729,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim fs As IO.StreamReader
         Dim ReturnResult As Boolean = True
         Try
-            fs = New IO.StreamReader("NandFlash\WebServer\ToolConfig.scc")
+            fs = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
             ' Same search as the other sensors, without a Scale key.
             tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
             tmpRowInfo = FindStringInFile(fs, "RangeMax")
@@ -2788,15 +2788,15 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     Private Sub WriteXMLFileIfNeeded(ByVal datasetSRC As DataSet, ByVal filename As String)
         Dim SavedData As String
         Dim NewData As String
-        If File.Exists("NandFlash\WebServer\data\" + filename) Then
-            Dim fs2 As New StreamReader("NandFlash\WebServer\data\" + filename)
+        If File.Exists("NandFlash/WebServer/data/" + filename) Then
+            Dim fs2 As New StreamReader("NandFlash/WebServer/data/" + filename)
             SavedData = fs2.ReadToEnd()
             fs2.Close()
             fs2 = Nothing
 
 
-            datasetSRC.WriteXml("Temp\" + filename)
-            Dim fs3 As New StreamReader("Temp\" + filename)
+            datasetSRC.WriteXml("Temp/" + filename)
+            Dim fs3 As New StreamReader("Temp/" + filename)
 
             NewData = fs3.ReadToEnd
             fs3.Close()
@@ -2805,12 +2805,12 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             ' The published file is rewritten only when its serialized text changes. Equal text
             ' always hashes equal; different text with a colliding hash would skip the write.
             If SavedData.GetHashCode <> NewData.GetHashCode Then
-                datasetSRC.WriteXml("NandFlash\WebServer\data\" + filename)
+                datasetSRC.WriteXml("NandFlash/WebServer/data/" + filename)
             End If
-            File.Delete("Temp\" + filename)
+            File.Delete("Temp/" + filename)
 
         Else
-            datasetSRC.WriteXml("NandFlash\WebServer\data\" + filename)
+            datasetSRC.WriteXml("NandFlash/WebServer/data/" + filename)
         End If
     End Sub
 
