@@ -902,15 +902,15 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             Case 5000
                 'valore massimo limite 5000
                 CalculatedValue = (255 * Log(Value / MinLimit) / Log(10)) / 3
-                Return CalculatedValue.ToString(".")
+                Return CalculatedValue.ToString("0")
             Case 300000
                 'valore massimo limite 300000
                 CalculatedValue = (255 * Log(Value / MinLimit) / Log(10)) / 2
-                Return CalculatedValue.ToString(".")
+                Return CalculatedValue.ToString("0")
             Case 100000
                 'valore massimo limite 100000
                 CalculatedValue = (128 * Log(10 * Value) / Log(10)) / 3
-                Return CalculatedValue.ToString(".")
+                Return CalculatedValue.ToString("0")
         End Select
         Return "0"
     End Function

@@ -22,9 +22,8 @@ Public Class StartupTests
 
     <Fact>
     Public Sub StartUpPublishesTheSampleConfiguration()
-        For Each table As String In {"carheating", "temperature", "temperaturereg", "humidity", "light", "sequence", "LightPir", "allarm", "Windspeed", "timers", "rollerblind", "roomList"}
-            Assert.True(File.Exists(Run.PathOf("NandFlash/WebServer/data/" + table + ".xml")), table)
-        Next
+        Dim published = From file In Directory.GetFiles(Run.PathOf("NandFlash/WebServer/data"), "*.xml") Select name = Path.GetFileNameWithoutExtension(file) Where name <> "time" Order By name
+        Assert.Equal("allarm,carheating,humidity,light,LightPir,rollerblind,roomList,sequence,temperature,temperaturereg,timers,Windspeed", String.Join(",", published))
         Assert.Equal("Hall light,Kitchen ceiling,Living room dimmer", Run.Field("data/light.xml", Nothing, "Name"))
         Assert.Equal("yes", Run.Field("data/light.xml", "2", "IsDimmer"))
         Assert.Equal("Bathroom,Bedroom,Cellar,Garage,Garden,Hall,Kitchen,Living room", Run.Field("data/roomList.xml", Nothing, "Name"))
