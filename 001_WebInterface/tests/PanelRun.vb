@@ -6,7 +6,7 @@ Imports System.Xml
 
 ''' <summary>
 ''' Runs the program as its users do: a fresh working folder copied from the shipped panel tree,
-''' the controller stand-in with a state file, and WebInterface.exe under the display. Both are
+''' the controller stand-in with its sample state, and WebInterface.exe under the display. Both are
 ''' stopped and the folder removed on Dispose.
 ''' </summary>
 Public Class PanelRun
@@ -14,23 +14,21 @@ Public Class PanelRun
 
     Public Shared ReadOnly Root As String = FindRoot()
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "panel-" + Guid.NewGuid().ToString("N"))
-    Private ReadOnly StateFile As String
+    Private Shared ReadOnly StateFile As String = Path.Combine(Root, "stubs/SmartHouseController/sample-state.txt")
     Private ReadOnly ControllerOutput As New StringBuilder
     Private ReadOnly ProgramOutput As New StringBuilder
     Private Controller As Process
     Private Program As Process
 
     ''' <param name="configuration">ToolConfig.scc text, or Nothing for the shipped sample.</param>
-    ''' <param name="state">The stand-in's state file text, or Nothing for its sample.</param>
-    Public Sub New(Optional configuration As String = Nothing, Optional state As String = Nothing)
-        For Each source As String In Directory.GetFiles(Path.Combine(Root, "001_WebInterface/panel"), "*", SearchOption.AllDirectories)
-            Dim target As String = Folder + source.Substring(Path.Combine(Root, "001_WebInterface/panel").Length)
+    Public Sub New(Optional configuration As String = Nothing)
+        Dim shipped As String = Path.Combine(Root, "001_WebInterface/panel")
+        For Each source As String In Directory.GetFiles(shipped, "*", SearchOption.AllDirectories)
+            Dim target As String = Folder + source.Substring(shipped.Length)
             Directory.CreateDirectory(Path.GetDirectoryName(target))
             File.Copy(source, target)
         Next
         If configuration IsNot Nothing Then File.WriteAllText(PathOf("NandFlash/SmartHouse/ToolConfig.scc"), configuration)
-        StateFile = Path.Combine(Folder, "controller-state.txt")
-        File.WriteAllText(StateFile, If(state, File.ReadAllText(Path.Combine(Root, "stubs/SmartHouseController/sample-state.txt"))))
         StartController()
         Program = Start("WebInterface.exe", "", ProgramOutput)
     End Sub
