@@ -133,6 +133,11 @@ Public Class PanelRun
         Return String.Join(",", Fields(file, fxid, column))
     End Function
 
+    ''' <summary>Columns of the row with this fxid in data/&lt;table&gt;.xml, joined by commas.</summary>
+    Public Function Row(table As String, fxid As String, ParamArray columns As String()) As String
+        Return String.Join(",", From column In columns Select Field("data/" + table + ".xml", fxid, column))
+    End Function
+
     Public Function Fields(file As String, fxid As String, column As String) As List(Of String)
         Dim document As New XmlDocument()
         document.Load(PathOf("NandFlash/WebServer/" + file))

@@ -7,74 +7,70 @@ Public Class RefreshTests
         Me.Run = run
     End Sub
 
-    Private Function Row(file As String, fxid As String, ParamArray columns As String()) As String
-        Return String.Join(",", From column In columns Select Run.Field("data/" + file + ".xml", fxid, column))
-    End Function
-
     <Fact>
     Public Sub ARefreshRequestRereadsEachNamedTable()
         Run.Refresh("carheating,light,sequence,temperature,tempreg,hum,luxsens,rollerblind,allarms,windspeed,timers,datetime")
-        Assert.Equal("ON", Row("light", "1", "Status"))
-        Assert.Equal("21.0", Row("temperature", "6", "value"))
-        Assert.Equal("21.0", Row("temperaturereg", "7", "value"))
-        Assert.Equal("49.5", Row("humidity", "8", "value"))
-        Assert.Equal("49", Row("LightPir", "9", "value"))
-        Assert.Equal("10.0", Row("Windspeed", "10", "value"))
-        Assert.Equal("YES", Row("allarm", "12", "status"))
-        Assert.Equal("ON", Row("carheating", "14", "Status"))
-        Assert.Equal("10,20", Row("timers", "5", "ondelay", "offdelay"))
+        Assert.Equal("ON", Run.Row("light", "1", "Status"))
+        Assert.Equal("21.0", Run.Row("temperature", "6", "value"))
+        Assert.Equal("21.0", Run.Row("temperaturereg", "7", "value"))
+        Assert.Equal("49.5", Run.Row("humidity", "8", "value"))
+        Assert.Equal("49", Run.Row("LightPir", "9", "value"))
+        Assert.Equal("10.0", Run.Row("Windspeed", "10", "value"))
+        Assert.Equal("YES", Run.Row("allarm", "12", "status"))
+        Assert.Equal("ON", Run.Row("carheating", "14", "Status"))
+        Assert.Equal("10,20", Run.Row("timers", "5", "ondelay", "offdelay"))
         Assert.Equal(Date.UtcNow.Year.ToString(), Run.Field("data/time.xml", Nothing, "year"))
     End Sub
 
     <Fact>
     Public Sub TemperatureReadingsAreOffsetAndRangeMax60IsReadThroughTheTable()
         Run.Refresh("temperature")
-        Assert.Equal("21.0,21,18", Row("temperature", "6", "value", "onvalue", "offvalue"))
-        Assert.Equal("22.2", Row("temperature", "15", "value"))
-        Assert.Equal("-", Row("temperature", "23", "value"))
+        Assert.Equal("21.0,21,18", Run.Row("temperature", "6", "value", "onvalue", "offvalue"))
+        Assert.Equal("22.2", Run.Row("temperature", "15", "value"))
+        Assert.Equal("-", Run.Row("temperature", "23", "value"))
     End Sub
 
     <Fact>
     Public Sub RegulatorReadingsAndSetPointsFollowTheSensorType()
         Run.Refresh("tempreg")
-        Assert.Equal("21.0,21.5,25", Row("temperaturereg", "7", "value", "SetPointHeat", "SetPointCool"))
-        Assert.Equal("-,20", Row("temperaturereg", "18", "value", "SetPointHeat"))
-        Assert.Equal("20.0,20,10", Row("temperaturereg", "19", "value", "SetPointHeat", "SetPointCool"))
-        Assert.Equal("-,50", Row("temperaturereg", "20", "value", "SetPointHeat"))
-        Assert.Equal("22.2,0", Row("temperaturereg", "21", "value", "SetPointHeat"))
+        Assert.Equal("21.0,21.5,25", Run.Row("temperaturereg", "7", "value", "SetPointHeat", "SetPointCool"))
+        Assert.Equal("-,20", Run.Row("temperaturereg", "18", "value", "SetPointHeat"))
+        Assert.Equal("20.0,20,10", Run.Row("temperaturereg", "19", "value", "SetPointHeat", "SetPointCool"))
+        Assert.Equal("-,50", Run.Row("temperaturereg", "20", "value", "SetPointHeat"))
+        Assert.Equal("22.2,0", Run.Row("temperaturereg", "21", "value", "SetPointHeat"))
     End Sub
 
     <Fact>
     Public Sub HumidityIsShownOver5To95WithLimitsCutToOneDecimal()
         Run.Refresh("hum")
-        Assert.Equal("49.5,41.0,49.4", Row("humidity", "8", "value", "onvalue", "offvalue"))
+        Assert.Equal("49.5,41.0,49.4", Run.Row("humidity", "8", "value", "onvalue", "offvalue"))
     End Sub
 
     <Fact>
     Public Sub LuxValuesFollowTheSensorRange()
         Run.Refresh("luxsens")
-        Assert.Equal("49,50,500", Row("LightPir", "9", "value", "onvalue", "offvalue"))
-        Assert.Equal("297", Row("LightPir", "16", "value"))
-        Assert.Equal("100,100", Row("LightPir", "17", "value", "onvalue"))
+        Assert.Equal("49,50,500", Run.Row("LightPir", "9", "value", "onvalue", "offvalue"))
+        Assert.Equal("297", Run.Row("LightPir", "16", "value"))
+        Assert.Equal("100,100", Run.Row("LightPir", "17", "value", "onvalue"))
     End Sub
 
     <Fact>
     Public Sub WindSpeedIsShownOver0To25()
         Run.Refresh("windspeed")
-        Assert.Equal("10.0,15,10", Row("Windspeed", "10", "value", "onvalue", "offvalue"))
+        Assert.Equal("10.0,15,10", Run.Row("Windspeed", "10", "value", "onvalue", "offvalue"))
     End Sub
 
     <Fact>
     Public Sub AlarmZoneStatesAreReadOnlyForAlarms()
         Run.Refresh("allarms")
-        Assert.Equal("NO,YES,NO", Row("allarm", "11", "status", "armour", "zonearmour"))
-        Assert.Equal("YES,NO,smoke", Row("allarm", "12", "status", "armour", "zonearmour"))
+        Assert.Equal("NO,YES,NO", Run.Row("allarm", "11", "status", "armour", "zonearmour"))
+        Assert.Equal("YES,NO,smoke", Run.Row("allarm", "12", "status", "armour", "zonearmour"))
     End Sub
 
     <Fact>
     Public Sub CarHeatingFieldsAreRead()
         Run.Refresh("carheating")
-        Assert.Equal("ON,OFF,30,60,21.5,-5,-20,60,1,", Row("carheating", "14", "Status", "manual", "setTime1", "setTime2", "setTemp1", "setTemp2", "cal1", "cal2"))
+        Assert.Equal("ON,OFF,30,60,21.5,-5,-20,60,1,", Run.Row("carheating", "14", "Status", "manual", "setTime1", "setTime2", "setTemp1", "setTemp2", "cal1", "cal2"))
     End Sub
 
     <Fact>

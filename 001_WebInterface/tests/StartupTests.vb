@@ -29,9 +29,9 @@ Public Class StartupTests
         Assert.Equal("Bathroom,Bedroom,Cellar,Garage,Garden,Hall,Kitchen,Living room", Run.Field("data/roomList.xml", Nothing, "Name"))
         Dim kitchen As String = Run.Fields("data/roomList.xml", Nothing, "fxid")(6)
         Assert.Equal(kitchen, Run.Field("data/temperature.xml", "6", "permid"))
-        Assert.Equal("22,18,indoor", String.Join(",", Run.Field("data/temperature.xml", "6", "onvalue"), Run.Field("data/temperature.xml", "6", "offvalue"), Run.Field("data/temperature.xml", "6", "type")))
+        Assert.Equal("22,18,indoor", Run.Row("temperature", "6", "onvalue", "offvalue", "type"))
         Assert.Equal("outdoor", Run.Field("data/temperature.xml", "15", "type"))
-        Assert.Equal("21.5,25", Run.Field("data/temperaturereg.xml", "7", "SetPointHeat") + "," + Run.Field("data/temperaturereg.xml", "7", "SetPointCool"))
+        Assert.Equal("21.5,25", Run.Row("temperaturereg", "7", "SetPointHeat", "SetPointCool"))
         Assert.Equal("House alarm,Kitchen smoke,Bathroom water", Run.Field("data/allarm.xml", Nothing, "name"))
         Assert.Equal("admin/panel", Run.Field("config/mainuser.xml", Nothing, "username") + "/" + Run.Field("config/mainuser.xml", Nothing, "password"))
         Assert.Equal(File.ReadAllText(Run.PathOf("NandFlash/WebServer/config/lang_eng.xml")), File.ReadAllText(Run.PathOf("NandFlash/WebServer/config/lang.xml")))
@@ -83,7 +83,7 @@ Public Class ParsingRuleTests
 
     <Fact>
     Public Sub ARegulatorPublishesItsHeatAndCoolRanges()
-        Assert.Equal("12,28,22,32", String.Join(",", From column In {"SetPointHeatMinRange", "SetPointHeatMaxRange", "SetPointCoolMinRange", "SetPointCoolMaxRange"} Select Run.Field("data/temperaturereg.xml", "6", column)))
+        Assert.Equal("12,28,22,32", Run.Row("temperaturereg", "6", "SetPointHeatMinRange", "SetPointHeatMaxRange", "SetPointCoolMinRange", "SetPointCoolMaxRange"))
     End Sub
 
     <Fact>
