@@ -61,9 +61,15 @@ Public Class PanelRun
     End Function
 
     Public Sub StartController()
+        Dim listening As Integer = Occurrences("Listening")
         Controller = Start("SmartHouseController.exe", """" + StateFile + """", ControllerOutput)
-        WaitFor(Function() ControllerLog.Contains("Listening"), "the controller stand-in to listen")
+        WaitFor(Function() Occurrences("Listening") > listening, "the controller stand-in to listen")
     End Sub
+
+    ''' <summary>How many times the controller stand-in has printed this text, across its restarts.</summary>
+    Public Function Occurrences(text As String) As Integer
+        Return ControllerLog.Split({text}, StringSplitOptions.None).Length - 1
+    End Function
 
     Public Sub StopController()
         Controller.Kill()

@@ -84,10 +84,6 @@ Public Class RefreshTests
 End Class
 
 Public Class ReloadAndReconnectionTests
-    Private Shared Function Connections(run As PanelRun) As Integer
-        Return run.ControllerLog.Split({"Connection opened"}, StringSplitOptions.None).Length - 1
-    End Function
-
     <Fact>
     Public Sub AChangedTimeStampPublishesTheNewConfiguration()
         Using run As New PanelRun()
@@ -102,7 +98,7 @@ Public Class ReloadAndReconnectionTests
             run.WaitForPublishing()
             Assert.Equal("Kitchen ceiling,Living room dimmer,Porch light", run.Field("data/light.xml", Nothing, "Name"))
             Assert.Contains("CloseConnection", run.ControllerLog)
-            Assert.Equal(2, Connections(run))
+            Assert.Equal(2, run.Occurrences("Connection opened"))
         End Using
     End Sub
 
@@ -113,7 +109,7 @@ Public Class ReloadAndReconnectionTests
             run.StopController()
             run.Refresh("light")
             run.StartController()
-            run.WaitFor(Function() Connections(run) = 2, "the program to connect again")
+            run.WaitFor(Function() run.Occurrences("Connection opened") = 2, "the program to connect again")
             run.Refresh("light")
             Assert.Equal("ON", run.Field("data/light.xml", "1", "Status"))
             Assert.Contains("SetFunctionInput 22.0 = True", run.Command("light.asp", "22", "ON"))
