@@ -49,6 +49,8 @@ namespace SmartHouseControllerApi
 
 		public SmartHouseControllerApiClass ()
 		{
+			//one communication time out timer, armed by each command that waits for a response
+			m_comm_timeout = new Timer(ComunicationTimeout, null, System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite);
 		}
 
 		public static SmartHouseControllerApiClass Instance
@@ -76,6 +78,11 @@ namespace SmartHouseControllerApi
 			//Connect to Smarthome Master
 			try
 			{
+				//a previous client, connected or not, is closed before a new one is made
+				if (m_SmartHouseApiClient != null)
+				{
+					m_SmartHouseApiClient.Close();
+				}
 				m_SmartHouseApiClient = new TcpClient();
 				m_SmartHouseApiClient.Connect(m_ApiAddress, m_ApiPortNumber);
 
@@ -92,6 +99,10 @@ namespace SmartHouseControllerApi
 			}
 			catch
 			{
+				if (m_SmartHouseApiClient != null)
+				{
+					m_SmartHouseApiClient.Close();
+				}
 				RaiseConnectionErrorEvent ();
 			}
 		}
@@ -101,9 +112,9 @@ namespace SmartHouseControllerApi
 			//Disconnect from SmartHome Master
 			try
 			{				
-				// Throws if called before CreateConnection or after a timeout has nulled the
-				// client; the catch then raises an error event and none of the remaining closes
-				// run.
+				// Throws if called before CreateConnection, after a failed CreateConnection has
+				// closed the client or after a timeout has nulled it; the catch then raises an
+				// error event and none of the remaining closes run.
 				if (m_SmartHouseApiClient.Client.Connected == true)
 				{
 					// Sends the close command first so the controller can acknowledge before the
@@ -230,8 +241,8 @@ namespace SmartHouseControllerApi
 
 			try
 			{
-				//create comunication time out timer
-				m_comm_timeout = new Timer(ComunicationTimeout, null, TIMEOUTTIME, System.Threading.Timeout.Infinite);
+				//start comunication time out timer
+				m_comm_timeout.Change(TIMEOUTTIME, System.Threading.Timeout.Infinite);
 
 				m_ApiBinWriter.Write((UInt32)APIProtocolCommands.GetParamValue);
 				m_ApiBinWriter.Write(FunctionId);
@@ -245,8 +256,6 @@ namespace SmartHouseControllerApi
 				RaiseConnectionErrorEvent ();
 			}
 
-			// If the constructor threw before the timer was created, m_comm_timeout is still the
-			// previous call's timer or null, so this line can throw outside the try block.
 			m_comm_timeout.Change (System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite); // kill time out timer
 			return returnvalue;
 		}
@@ -257,8 +266,8 @@ namespace SmartHouseControllerApi
 
 			try
 			{
-				//create comunication time out timer
-				m_comm_timeout = new Timer(ComunicationTimeout, null, TIMEOUTTIME, System.Threading.Timeout.Infinite);
+				//start comunication time out timer
+				m_comm_timeout.Change(TIMEOUTTIME, System.Threading.Timeout.Infinite);
 
 				m_ApiBinWriter.Write((UInt32)APIProtocolCommands.SetParamValue);
 				m_ApiBinWriter.Write(FunctionId);
@@ -283,8 +292,8 @@ namespace SmartHouseControllerApi
 
 			try
 			{
-				//create comunication time out timer
-				m_comm_timeout = new Timer(ComunicationTimeout, null, TIMEOUTTIME, System.Threading.Timeout.Infinite);
+				//start comunication time out timer
+				m_comm_timeout.Change(TIMEOUTTIME, System.Threading.Timeout.Infinite);
 
 				m_ApiBinWriter.Write((UInt32)APIProtocolCommands.SetParamString);
 				m_ApiBinWriter.Write(FunctionId);
@@ -309,8 +318,8 @@ namespace SmartHouseControllerApi
 
 			try
 			{
-				//create comunication time out timer
-				m_comm_timeout = new Timer(ComunicationTimeout, null, TIMEOUTTIME, System.Threading.Timeout.Infinite);
+				//start comunication time out timer
+				m_comm_timeout.Change(TIMEOUTTIME, System.Threading.Timeout.Infinite);
 
 				m_ApiBinWriter.Write((UInt32)APIProtocolCommands.GetParamString);
 				m_ApiBinWriter.Write(FunctionId);
@@ -383,8 +392,8 @@ namespace SmartHouseControllerApi
 
 			try
 			{
-				//create comunication time out timer
-				m_comm_timeout = new Timer(ComunicationTimeout, null, TIMEOUTTIME, System.Threading.Timeout.Infinite);
+				//start comunication time out timer
+				m_comm_timeout.Change(TIMEOUTTIME, System.Threading.Timeout.Infinite);
 
 				m_ApiBinWriter.Write((UInt32)APIProtocolCommands.GetFunctionVirtualOutput);
 				m_ApiBinWriter.Write(FunctionId);
@@ -407,8 +416,8 @@ namespace SmartHouseControllerApi
 
 			try
 			{
-				//create comunication time out timer
-				m_comm_timeout = new Timer(ComunicationTimeout, null, TIMEOUTTIME, System.Threading.Timeout.Infinite);
+				//start comunication time out timer
+				m_comm_timeout.Change(TIMEOUTTIME, System.Threading.Timeout.Infinite);
 
 				m_ApiBinWriter.Write((UInt32)APIProtocolCommands.SetFunctionInput);
 				m_ApiBinWriter.Write(FunctionId);
@@ -433,8 +442,8 @@ namespace SmartHouseControllerApi
 
 			try
 			{
-				//create comunication time out timer
-				m_comm_timeout = new Timer(ComunicationTimeout, null, TIMEOUTTIME, System.Threading.Timeout.Infinite);
+				//start comunication time out timer
+				m_comm_timeout.Change(TIMEOUTTIME, System.Threading.Timeout.Infinite);
 
 				m_ApiBinWriter.Write((UInt32)APIProtocolCommands.GetFunctionValues);
 				m_ApiBinWriter.Write(FunctionId);
