@@ -245,7 +245,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
         ' After a dropped connection, the UI thread waits 5 seconds, closes the old connection
         ' with errors ignored, and retries once a second. After more than 10 failed retries,
-        ' Application.Exit is requested.
+        ' Application.Exit is requested and the tick returns, so the program ends.
         If MyControllerInterface IsNot Nothing Then
             If ApplicationConnected And MyControllerInterface.GetConnectionStatus() = False Then
                 Thread.Sleep(5000)
@@ -262,6 +262,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                     UnsuccessfulReConnection = UnsuccessfulReConnection + 1
                     If UnsuccessfulReConnection > 10 Then
                         Application.Exit()
+                        Exit Sub
                     End If
                 End While
             End If
@@ -1010,9 +1011,10 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim ValoreMinimoSalvato As Integer
         datarows2 = Humidity.Tables("humidity").Select("fxid = '" + FunctionID + "'")
         If datarows2.Length > 0 Then
-            ' Limits are written against 0..100, so 40 gives floor(40*255/100) = 102.
-            ValoreMassimo_analink = 100
-            ValoreMinimo_analink = 0
+            ' Limits are written against 5..95, the scale they are read back on, so 41 gives
+            ' floor(36*255/90) = 102.
+            ValoreMassimo_analink = 95
+            ValoreMinimo_analink = 5
             ValoreAnalink = Math.Floor((Convert.ToDouble(ValoreMinimo) - ValoreMinimo_analink) * 255 / (ValoreMassimo_analink - ValoreMinimo_analink))
             MyControllerInterface.SetFunctionParameterValue(FunctionID, 0, ValoreAnalink)
 
@@ -1465,7 +1467,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     End Sub
     ''' <summary>
     ''' analinkValue arrives already reduced by 1, so a controller reading of 0 is -1 here. Types 0,
-    ''' 1 and 3 flag that as a data error; DataError is only ever set, never cleared. In VB "/" is
+    ''' 1, 3 and 4 flag that as a data error; DataError is only ever set, never cleared. In VB "/" is
     ''' floating-point division, so type 1 with 107 gives 20.98. An unknown type returns 0.
     ''' </summary>
     Private Function CalcolaValoreTempReg(ByVal tipo As Integer, ByVal analinkValue As Integer, ByRef DataError As Boolean) As Double
@@ -1493,25 +1495,28 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             Case 4  'TempSensorLogaritmic external temperature
                 If analinkValue > 0 Then
                     analinkValue -= 1
+                ElseIf analinkValue < 0 Then
+                    DataError = True
+                    Return 0
                 End If
                 Return Convert.ToDouble(Me.m_TemperatureTable(analinkValue))
         End Select
 
     End Function
     ''' <summary>
-    ''' Type 1 reads tenths, so 215 gives 21.5. Types 2 and 4 invert the write formulas: 102 gives
-    ''' 102*25/255+10 = 20, and 85 gives 85*90/255-30 = 0. An unknown type returns 0.
+    ''' Types 0, 1 and 3 read tenths, so 215 gives 21.5. Types 2 and 4 invert the write formulas:
+    ''' 102 gives 102*25/255+10 = 20, and 85 gives 85*90/255-30 = 0. An unknown type returns 0.
     ''' </summary>
     Private Function CalcolaValoreTempRegSetPoint(ByVal tipo As Integer, ByVal analinkValue As Integer) As Double
         Select Case tipo
             Case 0   'Indoor temperature
-                Return Convert.ToDouble((analinkValue * 50) / 255) + 0
+                Return Convert.ToDouble(analinkValue / 10)
             Case 1  'Inlinetemperature
                 Return Convert.ToDouble(analinkValue / 10)
             Case 2  'Outdoor
                 Return Convert.ToDouble((analinkValue * 25) / 255) + 10
             Case 3  'TempSensorWater
-                Return Convert.ToDouble((analinkValue * 50) / 255) + 0
+                Return Convert.ToDouble(analinkValue / 10)
             Case 4  'TempSensorLogaritmic external temperature
                 Return Convert.ToDouble((analinkValue * 90) / 255) - 30
         End Select
@@ -1735,12 +1740,12 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
     'arrotonda al mezzo punto più vicino
     Private Function GetHalfDegreePrecision(ByVal val As Double) As Double
-        ' Convert.ToInt16 rounds half to even and throws OverflowException outside -32768..32767.
-        ' A value exactly half a unit from n is returned unchanged. For example, 20.98 gives 21
-        ' and 21.3 gives 21.5.
+        ' n is the whole part below val; Convert.ToInt16 throws OverflowException outside
+        ' -32768..32767. A value exactly half a unit above n is returned unchanged. For example,
+        ' 20.98 gives 21, 21.3 gives 21.5 and 20.7 gives 20.5.
         Dim n As Int16
         Dim centImperpari As Double, cents As Double
-        n = Convert.ToInt16(val)
+        n = Convert.ToInt16(Math.Floor(val))
 
         If Math.Abs(n - val) = 0.5 Then
             ' Ha già le centinaia pari a 50, quindi è già a mezzo grado o a grado
@@ -1748,7 +1753,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             Return (Convert.ToDouble(val))
         End If
 
-        centImperpari = Math.Abs(Math.IEEERemainder(val, 1))
+        centImperpari = val - n
 
         cents = 0
         If (centImperpari <= 0.25) Then
@@ -2107,6 +2112,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         End While
         outstream2.Flush()
         outstream2.Close()
+        fs2.Close()
 
     End Sub
     Private Sub SetLanguageFile(ByVal languageID As String)
@@ -2594,7 +2600,9 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             ' Finds this function's FxId line, then the first RangeMax, RangeMin, Scale and
             ' Limit-1 lines after it, in that order. Limit-1 is "off,on". Any missing or malformed
             ' value returns False.
-            tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
+            Do
+                tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
+            Loop Until tmpRowInfo.RowString.Trim() = "FxId=" + CType(FunctionID, String) Or fs.EndOfStream
             tmpRowInfo = FindStringInFile(fs, "RangeMax")
             parametersrow = tmpRowInfo.RowString.Split("=")
             ResultDetails.RangeMax = CInt((parametersrow(1)).Trim)
@@ -2612,6 +2620,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
             fs.Close()
         Catch ex As Exception
+            If fs IsNot Nothing Then fs.Close()
             ReturnResult = False
         End Try
         Return ReturnResult
@@ -2620,14 +2629,16 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim tmpRowInfo As RowInfo
         Dim parametersrow() As String
         Dim parameters() As String
-        Dim fs As IO.StreamReader
+        Dim fs As IO.StreamReader = Nothing
         Dim ReturnResult As Boolean = True
 
         Try
             fs = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
             ' WebType, Heat_TR, Heat_SP, Cool_TR and Cool_SP must follow the FxId line in this
             ' order. Heat_TR is read as min,max, but Cool_TR is read as max,min.
-            tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
+            Do
+                tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
+            Loop Until tmpRowInfo.RowString.Trim() = "FxId=" + CType(FunctionID, String) Or fs.EndOfStream
             tmpRowInfo = FindStringInFile(fs, "WebType")
             parametersrow = tmpRowInfo.RowString.Split("=")
             ResultDetails.SensorType = CInt((parametersrow(1)).Trim)
@@ -2649,6 +2660,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             ResultDetails.CoolSetPoint = CInt((parametersrow(1)).Trim)
             fs.Close()
         Catch ex As Exception
+            If fs IsNot Nothing Then fs.Close()
             ReturnResult = False
         End Try
         Return ReturnResult
@@ -2658,13 +2670,15 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim tmpRowInfo As RowInfo
         Dim parametersrow() As String
         Dim parameters() As String
-        Dim fs As IO.StreamReader
+        Dim fs As IO.StreamReader = Nothing
         Dim ReturnResult As Boolean = True
 
         Try
             fs = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
 
-            tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
+            Do
+                tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
+            Loop Until tmpRowInfo.RowString.Trim() = "FxId=" + CType(FunctionID, String) Or fs.EndOfStream
             tmpRowInfo = FindStringInFile(fs, "RangeMax")
             parametersrow = tmpRowInfo.RowString.Split("=")
             ResultDetails.RangeMax = CInt((parametersrow(1)).Trim)
@@ -2688,6 +2702,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             End If
             fs.Close()
         Catch ex As Exception
+            If fs IsNot Nothing Then fs.Close()
             ReturnResult = False
         End Try
         Return ReturnResult
@@ -2696,11 +2711,13 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim tmpRowInfo As RowInfo
         Dim parametersrow() As String
         Dim parameters() As String
-        Dim fs As IO.StreamReader
+        Dim fs As IO.StreamReader = Nothing
         Dim ReturnResult As Boolean = True
         Try
             fs = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
-            tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
+            Do
+                tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
+            Loop Until tmpRowInfo.RowString.Trim() = "FxId=" + CType(FunctionID, String) Or fs.EndOfStream
             tmpRowInfo = FindStringInFile(fs, "RangeMax")
             parametersrow = tmpRowInfo.RowString.Split("=")
             ResultDetails.RangeMax = CInt((parametersrow(1)).Trim)
@@ -2718,6 +2735,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
             fs.Close()
         Catch ex As Exception
+            If fs IsNot Nothing Then fs.Close()
             ReturnResult = False
         End Try
         Return ReturnResult
@@ -2726,12 +2744,14 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim tmpRowInfo As RowInfo
         Dim parametersrow() As String
         Dim parameters() As String
-        Dim fs As IO.StreamReader
+        Dim fs As IO.StreamReader = Nothing
         Dim ReturnResult As Boolean = True
         Try
             fs = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
             ' Same search as the other sensors, without a Scale key.
-            tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
+            Do
+                tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
+            Loop Until tmpRowInfo.RowString.Trim() = "FxId=" + CType(FunctionID, String) Or fs.EndOfStream
             tmpRowInfo = FindStringInFile(fs, "RangeMax")
             parametersrow = tmpRowInfo.RowString.Split("=")
             ResultDetails.RangeMax = CInt((parametersrow(1)).Trim)
@@ -2746,6 +2766,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
             fs.Close()
         Catch ex As Exception
+            If fs IsNot Nothing Then fs.Close()
             ReturnResult = False
         End Try
         Return ReturnResult

@@ -57,8 +57,10 @@ Public Class CommandTests
     End Sub
 
     <Fact>
-    Public Sub HumidityLimitsAreScaledOver0To100()
-        Sent(Run.Command("humidity.asp", "8", "40!60"), "SetParamValue 8.0.0 = 102", "SetParamValue 8.1.0 = 153")
+    Public Sub HumidityLimitsAreScaledOver5To95AndReadBackAsSet()
+        Sent(Run.Command("humidity.asp", "8", "41!59"), "SetParamValue 8.0.0 = 102", "SetParamValue 8.1.0 = 153")
+        Run.Refresh("hum")
+        Assert.Equal("41.0,59.0", Run.Row("humidity", "8", "onvalue", "offvalue"))
     End Sub
 
     <Fact>
@@ -76,10 +78,13 @@ Public Class CommandTests
     <Fact>
     Public Sub RegulatorSetPointsFollowTheSensorType()
         Sent(Run.Command("temperaturereg.asp", "18", "20.5!24"), "SetParamValue 18.0.0 = 205", "SetParamValue 18.2.0 = 240")
-        Sent(Run.Command("temperaturereg.asp", "7", "21!26"), "SetParamValue 7.0.0 = 210", "SetParamValue 7.2.0 = 260")
+        Sent(Run.Command("temperaturereg.asp", "7", "20.7!26"), "SetParamValue 7.0.0 = 207", "SetParamValue 7.2.0 = 260")
         Sent(Run.Command("temperaturereg.asp", "19", "20!30"), "SetParamValue 19.0.0 = 102", "SetParamValue 19.2.0 = 204")
         Sent(Run.Command("temperaturereg.asp", "20", "40!60"), "SetParamValue 20.0.0 = 400", "SetParamValue 20.2.0 = 600")
         Sent(Run.Command("temperaturereg.asp", "21", "0!30"), "SetParamValue 21.0.0 = 85", "SetParamValue 21.2.0 = 170")
+        Run.Refresh("tempreg")
+        Assert.Equal("20.5,24", Run.Row("temperaturereg", "18", "SetPointHeat", "SetPointCool"))
+        Assert.Equal("20.5,26", Run.Row("temperaturereg", "7", "SetPointHeat", "SetPointCool"))
     End Sub
 
     <Fact>
@@ -113,6 +118,6 @@ Public Class CommandTests
     Public Sub ACommandThatFailsOrIsUnknownIsErased()
         Assert.DoesNotContain("SetParamValue", Run.Command("temperature.asp", "99", "20!25"))
         Assert.Equal("", Run.Command("unknown.asp", "1", "ON"))
-        Sent(Run.Command("humidity.asp", "8", "20!80"), "SetParamValue 8.0.0 = 51")
+        Sent(Run.Command("humidity.asp", "8", "20!80"), "SetParamValue 8.0.0 = 42")
     End Sub
 End Class

@@ -48,7 +48,7 @@ Public Class RulesPanel
             "TimeStamp=1",
             "User=a<b&""c'",
             "Password=p>q",
-            "ActiveFunctions=1,2,3,4,5,6",
+            "ActiveFunctions=1,2,3,4,5,6,61",
             "Language=xx",
             "WebStyle=style42",
             "FUid=1\Type=Fx_Light\Name=(Fx) Zeta\Building=B\Floor=F\Room=R",
@@ -58,6 +58,8 @@ Public Class RulesPanel
             "FUid=5\Type=Fx_Light\Name=Gamma\Building=B\Floor=F\Room=R",
             "FUid=7\Type=Fx_Light\Name=Inactive\Building=B",
             "FUid=6\Type=Fx_TempReg\Name=Regulator\Building=B",
+            "FUid=61\Type=Fx_TempReg\Name=Frost guard\Building=B",
+            "FxId=61", "WebType=4", "Heat_TR=-30,60", "Heat_SP=50", "Cool_TR=60,-30", "Cool_SP=300",
             "FxId=6", "WebType=1", "Heat_TR=12,28", "Heat_SP=200", "Cool_TR=32,22", "Cool_SP=260", ""))
         WaitForPublishing()
     End Sub
@@ -84,6 +86,12 @@ Public Class ParsingRuleTests
     <Fact>
     Public Sub ARegulatorPublishesItsHeatAndCoolRanges()
         Assert.Equal("12,28,22,32", Run.Row("temperaturereg", "6", "SetPointHeatMinRange", "SetPointHeatMaxRange", "SetPointCoolMinRange", "SetPointCoolMaxRange"))
+    End Sub
+
+    <Fact>
+    Public Sub ARegulatorWithoutAReadingShowsADashAndTheRestIsStillRead()
+        Run.Refresh("tempreg")
+        Assert.Equal("-,21.0", Run.Row("temperaturereg", "61", "value") + "," + Run.Row("temperaturereg", "6", "value"))
     End Sub
 
     <Fact>
