@@ -2226,6 +2226,17 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Return _rowinfo
 
     End Function
+    ''' <summary>
+    ''' Reads on to the line that is exactly "FxId=" and this id, so id 1 does not stop at "FxId=12".
+    ''' </summary>
+    Private Function FindFxIdLine(ByVal fs As StreamReader, ByVal FunctionID As Integer) As RowInfo
+        Dim FxIdLine As String = "FxId=" + CType(FunctionID, String)
+        Dim _rowinfo As RowInfo
+        Do
+            _rowinfo = FindStringInFile(fs, FxIdLine)
+        Loop Until _rowinfo.RowString.Trim() = FxIdLine Or fs.EndOfStream
+        Return _rowinfo
+    End Function
     Private Sub ElaboraStringaFunzione(ByVal StringaFunzione As String, ByVal AvailablesFunctionList As Dictionary(Of String, String))
         Dim Comando As String
         Dim parameters() As String
@@ -2600,9 +2611,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             ' Finds this function's FxId line, then the first RangeMax, RangeMin, Scale and
             ' Limit-1 lines after it, in that order. Limit-1 is "off,on". Any missing or malformed
             ' value returns False.
-            Do
-                tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
-            Loop Until tmpRowInfo.RowString.Trim() = "FxId=" + CType(FunctionID, String) Or fs.EndOfStream
+            tmpRowInfo = FindFxIdLine(fs, FunctionID)
             tmpRowInfo = FindStringInFile(fs, "RangeMax")
             parametersrow = tmpRowInfo.RowString.Split("=")
             ResultDetails.RangeMax = CInt((parametersrow(1)).Trim)
@@ -2636,9 +2645,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             fs = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
             ' WebType, Heat_TR, Heat_SP, Cool_TR and Cool_SP must follow the FxId line in this
             ' order. Heat_TR is read as min,max, but Cool_TR is read as max,min.
-            Do
-                tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
-            Loop Until tmpRowInfo.RowString.Trim() = "FxId=" + CType(FunctionID, String) Or fs.EndOfStream
+            tmpRowInfo = FindFxIdLine(fs, FunctionID)
             tmpRowInfo = FindStringInFile(fs, "WebType")
             parametersrow = tmpRowInfo.RowString.Split("=")
             ResultDetails.SensorType = CInt((parametersrow(1)).Trim)
@@ -2676,9 +2683,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Try
             fs = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
 
-            Do
-                tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
-            Loop Until tmpRowInfo.RowString.Trim() = "FxId=" + CType(FunctionID, String) Or fs.EndOfStream
+            tmpRowInfo = FindFxIdLine(fs, FunctionID)
             tmpRowInfo = FindStringInFile(fs, "RangeMax")
             parametersrow = tmpRowInfo.RowString.Split("=")
             ResultDetails.RangeMax = CInt((parametersrow(1)).Trim)
@@ -2715,9 +2720,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim ReturnResult As Boolean = True
         Try
             fs = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
-            Do
-                tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
-            Loop Until tmpRowInfo.RowString.Trim() = "FxId=" + CType(FunctionID, String) Or fs.EndOfStream
+            tmpRowInfo = FindFxIdLine(fs, FunctionID)
             tmpRowInfo = FindStringInFile(fs, "RangeMax")
             parametersrow = tmpRowInfo.RowString.Split("=")
             ResultDetails.RangeMax = CInt((parametersrow(1)).Trim)
@@ -2749,9 +2752,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Try
             fs = New IO.StreamReader("NandFlash/WebServer/ToolConfig.scc")
             ' Same search as the other sensors, without a Scale key.
-            Do
-                tmpRowInfo = FindStringInFile(fs, "FxId=" + CType(FunctionID, String))
-            Loop Until tmpRowInfo.RowString.Trim() = "FxId=" + CType(FunctionID, String) Or fs.EndOfStream
+            tmpRowInfo = FindFxIdLine(fs, FunctionID)
             tmpRowInfo = FindStringInFile(fs, "RangeMax")
             parametersrow = tmpRowInfo.RowString.Split("=")
             ResultDetails.RangeMax = CInt((parametersrow(1)).Trim)
