@@ -863,27 +863,26 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         If datarows2.Length > 0 Then
             Dim ValorePir As List(Of String)
             ' The list is built as (RangeMin, RangeMax, Scale, ONLimit, OFFLimit) in
-            ' ElaboraStringaFunzione. Scale here therefore holds RangeMax and ValoreMinimo_analink
-            ' holds RangeMin; RangeMax selects the formula in Calcolo_LuxmeterAnalink. An id not
-            ' in the dictionary throws KeyNotFoundException, and CheckForNewCommand drops the
-            ' command.
+            ' ElaboraStringaFunzione; RangeMax selects the formula in Calcolo_LuxmeterAnalink. An
+            ' id not in the dictionary throws KeyNotFoundException, and CheckForNewCommand drops
+            ' the command.
             ValorePir = Global_Variables.FX_Pir_Dic(FunctionID)
-            Scale = CType(ValorePir(1), Integer)
+            ValoreMassimo_analink = CType(ValorePir(1), Integer)
             ValoreMinimo_analink = CType(ValorePir(0), Integer)
-            ValoreMassimo_analink = CType(ValorePir(2), Integer)
+            Scale = CType(ValorePir(2), Integer)
 
             ' The lower limit is capped at RangeMax, and the upper limit is raised to at least
             ' RangeMin.
-            If CType(ValorePirMinimo, Double) > Scale Then
-                ValorePirMinimo = CType(Scale, String)
+            If CType(ValorePirMinimo, Double) > ValoreMassimo_analink Then
+                ValorePirMinimo = CType(ValoreMassimo_analink, String)
             End If
             If CType(ValorePirMassimo, Double) < ValoreMinimo_analink Then
                 ValorePirMassimo = CType(ValoreMinimo_analink, String)
             End If
 
-            AnalinkValue = Convert.ToDouble(Calcolo_LuxmeterAnalink(Scale, ValoreMinimo_analink, ValorePirMinimo))
+            AnalinkValue = Convert.ToDouble(Calcolo_LuxmeterAnalink(ValoreMassimo_analink, ValoreMinimo_analink, ValorePirMinimo))
             MyControllerInterface.SetFunctionParameterValue(FunctionID, 0, AnalinkValue)
-            AnalinkValue = Convert.ToDouble(Calcolo_LuxmeterAnalink(Scale, ValoreMinimo_analink, ValorePirMassimo))
+            AnalinkValue = Convert.ToDouble(Calcolo_LuxmeterAnalink(ValoreMassimo_analink, ValoreMinimo_analink, ValorePirMassimo))
             MyControllerInterface.SetFunctionParameterValue(FunctionID, 1, AnalinkValue)
 
         End If
@@ -1641,14 +1640,13 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             If datarows2.Length > 0 Then
                 FunctionData = FX_Pir_Dic(FunctionID)
                 ValoreAnalinkCorrente = MyControllerInterface.GetFunctionValue(FunctionID, 0)
-                ' Despite the names, the On value holds RangeMax, which picks the formula, and the
-                ' Off value holds RangeMin, following the list order built in
-                ' ElaboraStringaFunzione.
-                ValoreOnAnalinkCalibrationLimit = CType(FunctionData(1), Integer)
-                ValoreOffAnalinkCalibrationLimit = CType(FunctionData(0), Integer)
+                ' The list order is the one built in ElaboraStringaFunzione; RangeMax picks the
+                ' formula.
+                ValoreMaxAnalinkLimit = CType(FunctionData(1), Integer)
+                ValoreMinAnalinkLimit = CType(FunctionData(0), Integer)
                 ValoreScala = CType(FunctionData(2), Integer)
-                ValoreMaxAnalinkLimit = CType(FunctionData(3), Integer)
-                ValoreMinAnalinkLimit = CType(FunctionData(4), Integer)
+                ValoreOnAnalinkCalibrationLimit = CType(FunctionData(3), Integer)
+                ValoreOffAnalinkCalibrationLimit = CType(FunctionData(4), Integer)
 
                 ' A reading of 0 becomes -1 and shows "-"; positive readings lose one more.
                 ValoreAnalinkCorrente -= 1
@@ -1660,16 +1658,16 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 Else
                     ' Offset 1 for the live value and 4 for the limits only matter for the 100000
                     ' range.
-                    ValueTmpString = Calcolo_LuxmeterValue(ValoreOnAnalinkCalibrationLimit, ValoreOffAnalinkCalibrationLimit, ValoreAnalinkCorrente, 1)
+                    ValueTmpString = Calcolo_LuxmeterValue(ValoreMaxAnalinkLimit, ValoreMinAnalinkLimit, ValoreAnalinkCorrente, 1)
                     Me.LightPir.Tables("LightPir").Rows(i)("value") = ValueTmpString
                 End If
 
                 ValoreAnalinkCorrente = MyControllerInterface.GetFunctionParameterValue(FunctionID, 0)
-                ValueTmpString = Calcolo_LuxmeterValue(ValoreOnAnalinkCalibrationLimit, ValoreOffAnalinkCalibrationLimit, ValoreAnalinkCorrente, 4)
+                ValueTmpString = Calcolo_LuxmeterValue(ValoreMaxAnalinkLimit, ValoreMinAnalinkLimit, ValoreAnalinkCorrente, 4)
                 Me.LightPir.Tables("LightPir").Rows(i)("onvalue") = ValueTmpString
                 ValoreAnalinkCorrente = MyControllerInterface.GetFunctionParameterValue(FunctionID, 1)
 
-                ValueTmpString = Calcolo_LuxmeterValue(ValoreOnAnalinkCalibrationLimit, ValoreOffAnalinkCalibrationLimit, ValoreAnalinkCorrente, 4)
+                ValueTmpString = Calcolo_LuxmeterValue(ValoreMaxAnalinkLimit, ValoreMinAnalinkLimit, ValoreAnalinkCorrente, 4)
                 Me.LightPir.Tables("LightPir").Rows(i)("offvalue") = ValueTmpString
                 VirtualStatus = MyControllerInterface.GetFunctionVirtualOutputState(FunctionID, 0)
 
