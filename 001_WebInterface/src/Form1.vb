@@ -1357,7 +1357,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim VirtualOutputState As String
         Dim overOnSetPointTmp As Double
         Dim overOffSetPointTmp As Double
-        Dim ValueTemperaturetmp As Double
+        Dim ValueWindspeedtmp As Double
         Dim ValoreAnalinkLimit As Integer
         Dim ValoreMinAnalinkLimit As Integer
         Dim ValoreMaxAnalinkLimit As Integer
@@ -1381,12 +1381,12 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             If ValoreAnalinkCorrente > 0 Then
                 ValoreAnalinkCorrente = ValoreAnalinkCorrente - 1
             End If
-            ValueTemperaturetmp = (CType(ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit), Double) / 255) + ValoreMinAnalinkLimit
+            ValueWindspeedtmp = (CType(ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit), Double) / 255) + ValoreMinAnalinkLimit
 
-            If ValueTemperaturetmp < 0 Then
+            If ValueWindspeedtmp < 0 Then
                 Me.Windspeed.Tables("Windspeed").Rows(i)("value") = "-"
             Else
-                Me.Windspeed.Tables("Windspeed").Rows(i)("value") = Strings.Format(System.Math.Round(ValueTemperaturetmp, 1), "0.0")
+                Me.Windspeed.Tables("Windspeed").Rows(i)("value") = Strings.Format(System.Math.Round(ValueWindspeedtmp, 1), "0.0")
             End If
 
 
