@@ -1,5 +1,4 @@
 Imports SmartHouseControllerApi.SmartHouseControllerApiClass
-Imports SmartHouseControllerApi.DataSetsClass
 
 <CLSCompliant(False)> _
 Public Class ControllerApiWrapperClass
