@@ -384,7 +384,7 @@ namespace SmartHouseControllerApi
 
 		#endregion
 
-		#region Состояния функций
+		#region function state methods
 
 		public bool GetFunctionVirtualOutput_CMD(UInt32 FunctionId, UInt32 VirtualOutputNr)
 		{
