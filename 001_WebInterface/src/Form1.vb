@@ -238,10 +238,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
     Private Sub Engine_API_Call_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Engine_API_Call.Tick
         Dim UnsuccessfulReConnection As Integer = 0
-        Dim T As Tuple(Of Integer, Integer, Integer, Control)
-        Dim MyTh As Thread
-        Dim EndTime As Date
-        Dim ScanTime As TimeSpan
 
         ' After a dropped connection, the UI thread waits 5 seconds, closes the old connection
         ' with errors ignored, and retries once a second. After more than 10 failed retries,
@@ -537,8 +533,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     Private Sub Update_CarHeatingStatus_on_SmartHouse(ByVal FunctionID As String, ByVal NewValue As String)
         Dim datarows2() As DataRow
         Dim datarow As DataRow
-        Dim tmpstr As String = ""
-        Dim ValoreAnalink() As UInt32 = Nothing
         Dim Command_value As String
         Dim CalibrationPointArray() As String
         Dim Offtime As Integer
@@ -549,7 +543,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim Cal2Value As Integer
 
         Dim ManualInput As Boolean = False
-        Dim ParamString As String
         Dim csst As Boolean = False
 
         ' An obj containing a single quote makes the filter expression invalid. Select then throws
@@ -641,9 +634,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     Private Sub Update_LightStatus_on_SmartHouse(ByVal FunctionID As String, ByVal NewValue As String)
         Dim datarows2() As DataRow
         Dim datarow As DataRow
-        Dim Command_obj As String
         Dim PreviousValue As String
-        Dim TextPreviousValue As String
         If MyControllerInterface Is Nothing Then
             Exit Sub
         End If
@@ -704,7 +695,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim datarows2() As DataRow
         Dim datarow As DataRow
         Dim vaueOnOf As Integer
-        Dim PreviousValue As String = ""
 
         If MyControllerInterface Is Nothing Then
             Exit Sub
@@ -760,8 +750,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     Private Sub Update_Rollerblinds_on_SmartHouse(ByVal FunctionID As String)
         Dim datarows2() As DataRow
         Dim datarow As DataRow
-        Dim PreviousValue As String = ""
-        Dim ValoreAnalink() As UInt32 = Nothing
         If MyControllerInterface Is Nothing Then
             Exit Sub
         End If
@@ -844,7 +832,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     End Sub
     Private Sub Update_LightSensorLimit_on_SmartHouse(ByVal FunctionID As String, ByVal NewValue As String)
         Dim datarows2() As DataRow
-        Dim DatarowCount As Integer
         Dim ValoreMassimo_analink As Integer
         Dim ValoreMinimo_analink As Integer
         Dim Scale As Integer
@@ -855,10 +842,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim RangeScelti() As String = Split(NewValue, "!")
         ValorePirMinimo = RangeScelti(0)
         ValorePirMassimo = RangeScelti(1)
-        Dim ValoreMassimoSalvato As Integer
-        Dim ValoreMinimoSalvato As Integer
 
-        Dim UserAnalinkValue As Integer
         datarows2 = LightPir.Tables("lightpir").Select("fxid = '" + FunctionID + "'")
         If datarows2.Length > 0 Then
             Dim ValorePir As List(Of String)
@@ -927,8 +911,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         ' NewValue is "min!max"; either part empty leaves the limits unchanged.
         If ValoreMassimo = "" Or ValoreMinimo = "" Then Exit Sub
 
-        Dim ValoreMassimoSalvato As Integer
-        Dim ValoreMinimoSalvato As Integer
 
         ' The list is (RangeMin, RangeMax). An unknown id throws and the command is dropped.
         TemperaturePoint = Global_Variables.FX_Temperature_Dic(FunctionID)
@@ -966,8 +948,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
     End Sub
     Private Sub Update_WindSpeedSensorLimit_on_SmartHouse(ByVal FunctionID As String, ByVal NewValue As String)
-        Dim datarows2() As DataRow
-        Dim DatarowCount As Integer
         Dim ValoreMassimo_analink As Integer
         Dim ValoreMinimo_analink As Integer
         Dim ValoreAnalink As Integer
@@ -981,8 +961,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         If Convert.ToDouble(ValoreMinimo) > Convert.ToDouble(ValoreMassimo) Then
             ValoreMassimo = ValoreMinimo
         End If
-        Dim ValoreMassimoSalvato As Integer
-        Dim ValoreMinimoSalvato As Integer
 
 
         ValoreMassimo_analink = 25
@@ -1006,8 +984,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim RangeScelti() As String = Split(NewValue, "!")
         ValoreMinimo = RangeScelti(0)
         ValoreMassimo = RangeScelti(1)
-        Dim ValoreMassimoSalvato As Integer
-        Dim ValoreMinimoSalvato As Integer
         datarows2 = Humidity.Tables("humidity").Select("fxid = '" + FunctionID + "'")
         If datarows2.Length > 0 Then
             ' Limits are written against 5..95, the scale they are read back on, so 41 gives
@@ -1023,10 +999,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
     End Sub
     Private Sub Update_Time_on_SmartHouse(ByVal FunctionID As String, ByVal NewValue As String)
-        Dim datarows2() As DataRow
-        Dim ValoreAnalink As Integer
-        Dim ValoreAnalinkMassimo As String
-        Dim parameterstring As String
         Dim RangeScelti() As String = Split(NewValue, "!")
 
         ' NewValue is day!month!year!minutes!hours!seconds. Minutes come before hours, and month
@@ -1235,7 +1207,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim VirtualOutputState As String
         Dim datarows2() As DataRow
         Dim FunctionData As List(Of String)
-        Dim datarow
         For i As Integer = 0 To Me.Allarm.Tables("allarm").Rows.Count - 1
             FunctionID = CType(Me.Allarm.Tables("allarm").Rows(i)("fxid"), String)
             datarows2 = Allarm.Tables("allarm").Select("fxid = '" + FunctionID + "'")
@@ -1274,21 +1245,15 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     Private Sub Update_TemperatureDataTable()
         Dim FunctionID As String
         Dim NewValue As String
-        Dim VirtualOutputState As String
         Dim overOnSetPointTmp As Double
         Dim overOffSetPointTmp As Double
         Dim ValueTemperaturetmp As Double
         Dim StrangeAnlinkTemperature As Boolean = False
-        Dim ValoreAnalinkLimit As Integer
         Dim ValoreMinAnalinkLimit As Integer
         Dim ValoreMaxAnalinkLimit As Integer
         Dim ValoreAnalinkCorrente As Integer
         Dim VirtualStatus As Boolean
-        Dim ValorePrecisione As String
-        Dim UserDataString1 As String
-        Dim UserDataString2 As String
         Dim TemperaturePoint As List(Of String)
-        Dim ValoreString
         For i As Integer = 0 To Me.Temperature.Tables("Temperature").Rows.Count - 1
             ' Reset per row because the flag is only ever set below, never cleared.
             StrangeAnlinkTemperature = False
@@ -1354,20 +1319,16 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     Private Sub Update_WindspeedDataTable()
         Dim FunctionID As String
         Dim NewValue As String
-        Dim VirtualOutputState As String
         Dim overOnSetPointTmp As Double
         Dim overOffSetPointTmp As Double
         Dim ValueWindspeedtmp As Double
-        Dim ValoreAnalinkLimit As Integer
         Dim ValoreMinAnalinkLimit As Integer
         Dim ValoreMaxAnalinkLimit As Integer
         Dim ValoreAnalinkCorrente As Integer
         Dim VirtualStatus As Boolean
         Dim RangeValueMin As Double
         Dim RangeValueMax As Double
-        Dim ValorePrecisione As String
         Dim datarows2() As DataRow
-        Dim ValoreString As String
 
         For i As Integer = 0 To Me.Windspeed.Tables("Windspeed").Rows.Count - 1
 
@@ -1413,19 +1374,12 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     Private Sub Update_TemperatureRegDataTable()
         Dim FunctionID As String
         Dim NewValue As String
-        Dim VirtualOutputState As String
         Dim overOnSetPointTmp As Double
         Dim overOffSetPointTmp As Double
         Dim ValueTemperaturetmp As Double
         Dim StrangeAnlinkTemperature As Boolean = False
-        Dim ValoreAnalinkLimit As Integer
-        Dim ValoreMinAnalinkLimit As Integer
-        Dim ValoreMaxAnalinkLimit As Integer
         Dim ValoreAnalinkCorrente As Integer
         Dim VirtualStatus As Boolean
-        Dim ValorePrecisione As String
-        Dim UserDataString As String
-        Dim ValoreString As String
         Dim SensorType As Integer
         For i As Integer = 0 To Me.TemperatureReg.Tables("Temperaturereg").Rows.Count - 1
             ' Reset per row because CalcolaValoreTempReg only ever sets the flag.
@@ -1549,20 +1503,14 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
     Private Sub Update_HumidityDataTable()
         Dim FunctionID As String
-        Dim NewValue As String
-        Dim PreviousValue As String
         Dim VirtualOutputState As String
         Dim overOnSetPointTmp As String
         Dim overOffSetPointTmp As String
         Dim ValueHumiditytmp As Double
-        Dim StrangeAnlinkHumidity As Boolean = False
-        Dim ValoreAnalinkLimit As Integer
         Dim ValoreMinAnalinkLimit As Integer
         Dim ValoreMaxAnalinkLimit As Integer
         Dim ValoreAnalinkCorrente As Integer
-        Dim VirtualStatus As Boolean
         Dim ValorePrecisione As String
-        Dim UserDataString As String
         Dim datarows2() As DataRow
 
         For i As Integer = 0 To Me.Humidity.Tables("humidity").Rows.Count - 1
@@ -1614,11 +1562,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     Private Sub Update_LightSensorDataTable()
         Dim FunctionID As String
         Dim NewValue As String
-        Dim VirtualOutputState As String
-        Dim overOnSetPointTmp As Integer
-        Dim overOffSetPointTmp As Integer
-        Dim ValoreAnalinkLimit As Integer
-        Dim ValorePotenza As Integer
 
         Dim ValoreMinAnalinkLimit As Integer
         Dim ValoreMaxAnalinkLimit As Integer
@@ -1628,9 +1571,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
         Dim ValoreAnalinkCorrente As Integer
         Dim VirtualStatus As Boolean
-        Dim ValorePrecisione As String
-        Dim UserDataString1 As String
-        Dim UserDataString2 As String
         Dim datarows2() As DataRow
         Dim FunctionData As List(Of String)
         Dim ValueTmpString As String
@@ -1834,7 +1774,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 #Region "file manipulation"
     Private Sub SCCFIleInterpreter()
         Dim CustomDictionary As Dictionary(Of String, String)
-        Dim Counter As Integer = 0
         Dim ActiveFunctions() As String = Nothing
         Dim NewRowData As RowInfo
 
@@ -2051,7 +1990,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     Private Sub SetWebStyle(ByVal StyleID As String)
 
         Dim finalname As String = "NandFlash/WebServer/script/globalstyle.css"
-        Dim oldfinalname As String = "NandFlash/WebServer/script/globalstyle_old.css"
 
 
         Dim startname0 As String = "NandFlash/WebServer/script/skins/style0.css"
@@ -2115,10 +2053,8 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     End Sub
     Private Sub SetLanguageFile(ByVal languageID As String)
         Dim filename As String = "NandFlash/WebServer/config/lang.xml"
-        Dim filename_ell As String
         Dim startname_eng As String = "NandFlash/WebServer/config/lang_eng.xml"
         Dim startname_dan As String
-        Dim startname_spa As String
         Dim startname_sv As String
         Dim startname_no As String
         Dim startname_ell As String
@@ -2236,7 +2172,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Return _rowinfo
     End Function
     Private Sub ElaboraStringaFunzione(ByVal StringaFunzione As String, ByVal AvailablesFunctionList As Dictionary(Of String, String))
-        Dim Comando As String
         Dim parameters() As String
         Dim CurrentRowdata As DataRow
         Dim FunctionID As Integer
@@ -2244,10 +2179,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim FunctionType As String
         Dim FunctionName As String
         Dim RoomName As String
-        Dim NewRowData As RowInfo
-        Dim cercato As Boolean = False
 
-        Dim TipoLight As Boolean
 
         Dim FunctionDetails As FunctionDetails_TemperatureControl
         Dim AnalinkLimit_Temp As FunctionDetails_TemperatureSensor
@@ -2255,7 +2187,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         Dim AnalinkLimit_Wind As FunctionDetails_WindSpeedSensor
         Dim AnalinkLimit_Hum As FunctionDetails_HumSensor
         Dim RoomListIndex As Integer
-        Dim DatarowList As List(Of String)
         Dim RangeDatatempList As List(Of String)
         Dim RangeDataluxList As List(Of String)
         Dim FunctionInitialStatusDatalist As List(Of String)
@@ -2576,7 +2507,6 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     ''' missing Name are dropped. If no row has a name, the table and file are left as they were.
     ''' </summary>
     Private Sub OrdinaTabella(ByVal DatasetControl As DataSet, ByVal DatasetTable As String, ByVal finalFile As String)
-        Dim outdataList As DataRow()
         Dim outdataList1() As DataRow
         Dim newDataRow As DataRow
         Dim tmpDatatable As DataTable
