@@ -659,7 +659,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         If Command.Tables("command").Rows(0)("obj") = "!ALL_LIGHT!" Or Command.Tables("command").Rows(0)("obj") = "!ALL!" Then
             datarows2 = Me.Light.Tables("light").Select("isdimmer = 'no'")
             For i = 0 To datarows2.Length - 1
-                PreviousValue = LCase(CType(datarows2(i)("Status").ToString(), String))
+                PreviousValue = LCase(datarows2(i)("Status").ToString())
                 If PreviousValue <> LCase(NewValue) Then
                     FunctionID = CType(datarows2(i)("fxid"), String)
                     MyControllerInterface.SetFunctionInput(FunctionID, 0, True)
@@ -667,7 +667,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             Next
             Thread.Sleep(130)
             For i = 0 To datarows2.Length - 1
-                PreviousValue = LCase(CType(datarows2(i)("Status").ToString(), String))
+                PreviousValue = LCase(datarows2(i)("Status").ToString())
                 If PreviousValue <> LCase(NewValue) Then
                     FunctionID = CType(datarows2(i)("fxid"), String)
                     MyControllerInterface.SetFunctionInput(FunctionID, 0, False)
@@ -1280,7 +1280,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                     ValueTemperaturetmp = ValoreMinAnalinkLimit
                 End If
             Else
-                ValueTemperaturetmp = (CType(ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit), Double) / 255) + ValoreMinAnalinkLimit
+                ValueTemperaturetmp = (ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit) / 255) + ValoreMinAnalinkLimit
             End If
 
 
@@ -1298,17 +1298,17 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             ' through GetHalfDegreePrecision. For example, with range 0..50, 107 gives 20.98 and
             ' then 21.
             ValoreAnalinkCorrente = MyControllerInterface.GetFunctionParameterValue(FunctionID, 0)
-            ValueTemperaturetmp = (CType(ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit), Double) / 255) + ValoreMinAnalinkLimit
+            ValueTemperaturetmp = (ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit) / 255) + ValoreMinAnalinkLimit
             overOnSetPointTmp = GetHalfDegreePrecision(ValueTemperaturetmp)
             Me.Temperature.Tables("Temperature").Rows(i)("onvalue") = overOnSetPointTmp
             ValoreAnalinkCorrente = MyControllerInterface.GetFunctionParameterValue(FunctionID, 1)
-            ValueTemperaturetmp = (CType(ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit), Double) / 255) + ValoreMinAnalinkLimit
+            ValueTemperaturetmp = (ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit) / 255) + ValoreMinAnalinkLimit
             overOffSetPointTmp = GetHalfDegreePrecision(ValueTemperaturetmp)
             Me.Temperature.Tables("Temperature").Rows(i)("offvalue") = overOffSetPointTmp
             VirtualStatus = MyControllerInterface.GetFunctionVirtualOutputState(FunctionID, 0)
 
             NewValue = VirtualStatus
-            If LCase(CType(NewValue, String)) = "false" Then
+            If LCase(NewValue) = "false" Then
                 Me.Temperature.Tables("Temperature").Rows(i)("Status") = "OFF"
             Else
                 Me.Temperature.Tables("Temperature").Rows(i)("Status") = "ON"
@@ -1342,7 +1342,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             If ValoreAnalinkCorrente > 0 Then
                 ValoreAnalinkCorrente = ValoreAnalinkCorrente - 1
             End If
-            ValueWindspeedtmp = (CType(ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit), Double) / 255) + ValoreMinAnalinkLimit
+            ValueWindspeedtmp = (ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit) / 255) + ValoreMinAnalinkLimit
 
             If ValueWindspeedtmp < 0 Then
                 Me.Windspeed.Tables("Windspeed").Rows(i)("value") = "-"
@@ -1352,17 +1352,17 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
 
             ValoreAnalinkCorrente = MyControllerInterface.GetFunctionParameterValue(FunctionID, 0)
-            RangeValueMin = (CType(ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit), Double) / 255) + ValoreMinAnalinkLimit
+            RangeValueMin = (ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit) / 255) + ValoreMinAnalinkLimit
             overOnSetPointTmp = GetHalfDegreePrecision(RangeValueMin)
             Me.Windspeed.Tables("Windspeed").Rows(i)("onvalue") = overOnSetPointTmp
             ValoreAnalinkCorrente = MyControllerInterface.GetFunctionParameterValue(FunctionID, 1)
-            RangeValueMax = (CType(ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit), Double) / 255) + ValoreMinAnalinkLimit
+            RangeValueMax = (ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit) / 255) + ValoreMinAnalinkLimit
             overOffSetPointTmp = GetHalfDegreePrecision(RangeValueMax)
             Me.Windspeed.Tables("Windspeed").Rows(i)("offvalue") = overOffSetPointTmp
             VirtualStatus = MyControllerInterface.GetFunctionVirtualOutputState(FunctionID, 0)
 
             NewValue = VirtualStatus
-            If LCase(CType(NewValue, String)) = "false" Then
+            If LCase(NewValue) = "false" Then
                 Me.Windspeed.Tables("Windspeed").Rows(i)("Status") = "OFF"
             Else
                 Me.Windspeed.Tables("Windspeed").Rows(i)("Status") = "ON"
@@ -1410,7 +1410,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
             VirtualStatus = MyControllerInterface.GetFunctionVirtualOutputState(FunctionID, 0)
 
             NewValue = VirtualStatus
-            If LCase(CType(NewValue, String)) = "false" Then
+            If LCase(NewValue) = "false" Then
                 Me.TemperatureReg.Tables("Temperaturereg").Rows(i)("Status") = "OFF"
             Else
                 Me.TemperatureReg.Tables("Temperaturereg").Rows(i)("Status") = "ON"
@@ -1429,22 +1429,22 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 If analinkValue < 0 Then
                     DataError = True
                 End If
-                Return Convert.ToDouble(((analinkValue - 1) * 50) / 255) + 0
+                Return ((analinkValue - 1) * 50) / 255 + 0
             Case 1  'Inlinetemperature
                 If analinkValue < 0 Then
                     DataError = True
                 End If
-                Return Convert.ToDouble((analinkValue * 50) / 255) + 0
+                Return (analinkValue * 50) / 255 + 0
             Case 2  'Outdoor
                 If analinkValue > 0 Then
                     analinkValue -= 1
                 End If
-                Return Convert.ToDouble((analinkValue * 25) / 255) + 10
+                Return (analinkValue * 25) / 255 + 10
             Case 3  'TempSensorWater
                 If analinkValue < 0 Then
                     DataError = True
                 End If
-                Return Convert.ToDouble((analinkValue * 50) / 255) + 0
+                Return (analinkValue * 50) / 255 + 0
             Case 4  'TempSensorLogaritmic external temperature
                 If analinkValue > 0 Then
                     analinkValue -= 1
@@ -1463,15 +1463,15 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
     Private Function CalcolaValoreTempRegSetPoint(ByVal tipo As Integer, ByVal analinkValue As Integer) As Double
         Select Case tipo
             Case 0   'Indoor temperature
-                Return Convert.ToDouble(analinkValue / 10)
+                Return analinkValue / 10
             Case 1  'Inlinetemperature
-                Return Convert.ToDouble(analinkValue / 10)
+                Return analinkValue / 10
             Case 2  'Outdoor
-                Return Convert.ToDouble((analinkValue * 25) / 255) + 10
+                Return (analinkValue * 25) / 255 + 10
             Case 3  'TempSensorWater
-                Return Convert.ToDouble(analinkValue / 10)
+                Return analinkValue / 10
             Case 4  'TempSensorLogaritmic external temperature
-                Return Convert.ToDouble((analinkValue * 90) / 255) - 30
+                Return (analinkValue * 90) / 255 - 30
         End Select
     End Function
     ''' <summary>
@@ -1490,13 +1490,13 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
 
                 Return UserAnalinkValue
             Case 2  'Outdoor
-                UserAnalinkValue = Math.Floor((Convert.ToDouble(Temperatura) - 10) * 255 / 25)
+                UserAnalinkValue = Math.Floor((Temperatura - 10) * 255 / 25)
                 Return UserAnalinkValue
             Case 3  'TempSensorWater
                 UserAnalinkValue = Temperatura * 10
                 Return UserAnalinkValue
             Case 4  'TempSensorLogaritmic external temperature
-                UserAnalinkValue = Math.Floor((Convert.ToDouble(Temperatura) + 30) * 255 / 90)
+                UserAnalinkValue = Math.Floor((Temperatura + 30) * 255 / 90)
                 Return UserAnalinkValue
         End Select
     End Function
@@ -1529,7 +1529,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 ' reading of 0 shows "-".
                 ValoreMaxAnalinkLimit = 95
                 ValoreMinAnalinkLimit = 5
-                ValueHumiditytmp = (CType(ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit), Double) / 255) + ValoreMinAnalinkLimit
+                ValueHumiditytmp = (ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit) / 255) + ValoreMinAnalinkLimit
 
                 If ValoreAnalinkCorrente = -1 Then
                     Me.Humidity.Tables("humidity").Rows(i)("value") = "-"
@@ -1538,13 +1538,13 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 End If
 
                 ValoreAnalinkCorrente = MyControllerInterface.GetFunctionParameterValue(FunctionID, 0)
-                ValueHumiditytmp = (CType(ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit), Double) / 255) + ValoreMinAnalinkLimit
+                ValueHumiditytmp = (ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit) / 255) + ValoreMinAnalinkLimit
                 ' Limits are cut, not rounded, to one decimal, so 49.4706 becomes "49.4".
                 ValorePrecisione = ValueHumiditytmp.ToString("0.0000")
                 overOnSetPointTmp = TroncaCifra(ValorePrecisione)
                 Me.Humidity.Tables("humidity").Rows(i)("onvalue") = overOnSetPointTmp
                 ValoreAnalinkCorrente = MyControllerInterface.GetFunctionParameterValue(FunctionID, 1)
-                ValueHumiditytmp = (CType(ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit), Double) / 255) + ValoreMinAnalinkLimit
+                ValueHumiditytmp = (ValoreAnalinkCorrente * (ValoreMaxAnalinkLimit - ValoreMinAnalinkLimit) / 255) + ValoreMinAnalinkLimit
                 ValorePrecisione = ValueHumiditytmp.ToString("0.0000")
                 overOffSetPointTmp = TroncaCifra(ValorePrecisione)
                 Me.Humidity.Tables("humidity").Rows(i)("offvalue") = overOffSetPointTmp
@@ -1612,7 +1612,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 VirtualStatus = MyControllerInterface.GetFunctionVirtualOutputState(FunctionID, 0)
 
                 NewValue = VirtualStatus
-                If LCase(CType(NewValue, String)) = "false" Then
+                If LCase(NewValue) = "false" Then
                     Me.LightPir.Tables("LightPir").Rows(i)("Status") = "OFF"
                 Else
                     Me.LightPir.Tables("LightPir").Rows(i)("Status") = "ON"
@@ -1638,7 +1638,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 'valore = 10 elevato alla potenza * valoreminimo
 
                 'valore massimo limite 5000
-                CalculatedValue = Convert.ToDouble((analinkValue * 3)) / 255
+                CalculatedValue = analinkValue * 3 / 255
                 CalculatedValue = (10 ^ CalculatedValue * MinLimit)
                 CalculatedValue = Math.Round(CalculatedValue, 0)
                 Return CalculatedValue.ToString()
@@ -1646,7 +1646,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 ' potenza = acquisito * 2 / 255
                 'valore = 10 elevato alla potenza * valoreminimo
                 'valore massimo limite 300000
-                CalculatedValue = Convert.ToDouble((analinkValue * 2)) / 255
+                CalculatedValue = analinkValue * 2 / 255
                 CalculatedValue = (10 ^ CalculatedValue * MinLimit)
                 CalculatedValue = Math.Round(CalculatedValue, 0)
                 Return CalculatedValue.ToString()
@@ -1658,7 +1658,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                 If analinkValue <= 252 Then
                     analinkValue += Offset
                 End If
-                CalculatedValue = Convert.ToDouble((3 * analinkValue)) / 128
+                CalculatedValue = 3 * analinkValue / 128
                 CalculatedValue = (10 ^ CalculatedValue * 0.1)
                 CalculatedValue = Math.Round(CalculatedValue, 0)
                 Return CalculatedValue.ToString()
@@ -1688,7 +1688,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         If Math.Abs(n - val) = 0.5 Then
             ' Ha già le centinaia pari a 50, quindi è già a mezzo grado o a grado
             ' Posso fermarmi qua
-            Return (Convert.ToDouble(val))
+            Return val
         End If
 
         centImperpari = val - n
