@@ -220,8 +220,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         While Not OperationCompleted
             Application.DoEvents()
             If delay > 5 Then
-                ' Change(-1, -1) stops further callbacks.
-                t.Change(-1, -1)
+                t.Change(Timeout.Infinite, Timeout.Infinite)
                 OperationCompleted = True
             End If
         End While
@@ -497,7 +496,7 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
                     While MustCleandatabase = False
                         Application.DoEvents()
                         If delay > 20 Then
-                            t.Change(-1, -1)
+                            t.Change(Timeout.Infinite, Timeout.Infinite)
                             MustCleandatabase = True
                         End If
                     End While
