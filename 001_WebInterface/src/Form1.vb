@@ -2210,14 +2210,14 @@ ByRef time As WINCE_SYSTEMTIME) As Boolean
         ' three, field 4 with two, field 3 with Building only. Without Building the room is empty.
         If InStr(StringaFunzione, "Building=") > 0 And InStr(StringaFunzione, "Floor=") > 0 And InStr(StringaFunzione, "Room=") > 0 Then
 
-            RoomName = ((((parameters(5).Split("="))(1))))
+            RoomName = (parameters(5).Split("="))(1)
 
         ElseIf InStr(StringaFunzione, "Building=") > 0 And InStr(StringaFunzione, "Floor=") > 0 Then
-            RoomName = ((((parameters(4).Split("="))(1))))
+            RoomName = (parameters(4).Split("="))(1)
         ElseIf InStr(StringaFunzione, "Building=") > 0 And InStr(StringaFunzione, "Room=") > 0 Then
-            RoomName = ((((parameters(4).Split("="))(1))))
+            RoomName = (parameters(4).Split("="))(1)
         ElseIf InStr(StringaFunzione, "Building=") > 0 Then
-            RoomName = ((((parameters(3).Split("="))(1))))
+            RoomName = (parameters(3).Split("="))(1)
         End If
         RoomName = CheckStrangeName(RoomName)
 
